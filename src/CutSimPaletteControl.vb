@@ -21,6 +21,31 @@ Partial Public Class CutSimPaletteControl
     Private Shared _engineHandle As IntPtr = IntPtr.Zero
 
     ''' <summary>
+    ''' Loads the engine once per process, from the override folder or else the install folder.
+    ''' Returns False with one sentence for the viewport in loadError when it can't.
+    ''' </summary>
+    Private Shared Function EnsureEngineLoaded(ByRef loadError As String) As Boolean
+        If _engineHandle <> IntPtr.Zero Then Return True
+        Dim dir = CutSimLocator.GetEngineDirOverride()
+        If dir Is Nothing Then dir = CutSimLocator.GetInstallFolder()
+        If dir Is Nothing Then
+            loadError = "The CutSim engine folder was not found. Install CutSim or set CUTSIM_ENGINE_DIR."
+            Return False
+        End If
+        Dim path = System.IO.Path.Combine(dir, DllName)
+        If Not System.IO.File.Exists(path) Then
+            loadError = "The CutSim engine " & path & " is missing."
+            Return False
+        End If
+        _engineHandle = LoadLibraryEx(path, IntPtr.Zero, LOAD_WITH_ALTERED_SEARCH_PATH)
+        If _engineHandle = IntPtr.Zero Then
+            loadError = "The CutSim engine " & path & " could not be loaded (error " & Marshal.GetLastWin32Error() & ")."
+            Return False
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
     ''' Cdecl here and on every import must match the engine's calling convention. Strings arrive as
     ''' UTF-16 pointers.
     ''' </summary>

@@ -52,6 +52,13 @@ Partial Public Class elvaRio
 
 #Region "New CL Data Definations"
 
+    ' The cut-block tool-type codes: 24 is the taper mill (its geometry starts with the taper
+    ' angle) and 31 the drill (its point angle defaults to 118).
+    Public Enum MillType
+        Taper_Mill = 24
+        Drill = 31
+    End Enum
+
     Public Structure SurfCutDataStruc
         Dim WorkPieceDefined As Boolean
         Dim FileLoc As String
@@ -396,7 +403,7 @@ Partial Public Class elvaRio
         If oarc1 > PI Then oarc1 = Abs(oarc1 - 2 * PI)
         Dim oarc2 As Double = Abs(Angle2Points(pt3.X, pt3.Y, pt1.X, pt1.Y) - Angle2Points(pt3.X, pt3.Y, pt2.X, pt2.Y))
         If oarc2 > PI Then oarc2 = Abs(oarc2 - 2 * PI)
-        Dim arc As Double = (oarc1 + oarc2) / 2.0
+        Dim arc As Double = oarc1 + oarc2
         Bulge3pts = Tan(2.0 * arc / 4.0)
         If r < 0.0 Then Bulge3pts = -Bulge3pts
     End Function

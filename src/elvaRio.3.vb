@@ -9,8 +9,6 @@ Imports System.IO
 
 Partial Public Class elvaRio
 
-    Public Property FromSurfCut As Boolean
-
     ''' <summary>
     ''' AutoLISP entry point that stores one CL statement per call. Returns T (5021) on success and
     ''' nil (5019) when the arguments cannot be read; statements are only kept in memory until
