@@ -95,6 +95,7 @@ Partial Public Class elvaRio
             Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
         End If
 
+        Create_MW_BAT()
         If FromSurfCut Then Create_SurfCut_Data()
 
         Return result
