@@ -505,7 +505,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>Reads a drawing in the stand-in's text format (see README).</summary>
         Public Sub ReadDwgFile(fileName As String, share As FileShare, allowCPConversion As Boolean, password As String)
-            Filename = fileName
+            Me.Filename = fileName
             Dim owner = Block(BlockTableRecord.ModelSpace)
             Dim n = 0
             For Each raw In File.ReadAllLines(fileName)
