@@ -70,9 +70,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
         Public Shared Sub SetSystemVariable(name As String, value As Object)
             _vars(name) = value
         End Sub
-        Public Shared Function GetSystemVariable(name As String) As Object
-            Return _vars(name)
-        End Function
     End Class
 
 End Namespace

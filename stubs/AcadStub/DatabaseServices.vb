@@ -1,7 +1,7 @@
 ' Stand-in for AutoCAD's Autodesk.AutoCAD.DatabaseServices: an in-memory drawing (entities with hex
 ' handles, layers, model space and named blocks, transactions) read from the plain text drawing
-' format that the README describes. Only the members the plug-in calls, plus Load and SetLispSymbol-
-' style helpers the stand-in host needs. AutoCAD itself can't be had here.
+' format that the README describes. Only the members the plug-in calls, plus the few stand-in
+' members the host and tests need (marked so). AutoCAD itself can't be had here.
 Imports System.Globalization
 Imports System.IO
 Imports System.Math
@@ -41,9 +41,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub New(typeCode As Integer, Optional value As Object = Nothing)
             Me.TypeCode = CShort(typeCode) : Me.Value = value
         End Sub
-        Public Overrides Function ToString() As String
-            Return "(" & TypeCode & "," & Convert.ToString(Value, CultureInfo.InvariantCulture) & ")"
-        End Function
     End Structure
 
     Public Class ResultBuffer
@@ -71,11 +68,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Sub New(target As DBObject)
             Me.Target = target
         End Sub
-        Public ReadOnly Property IsNull As Boolean
-            Get
-                Return Target Is Nothing
-            End Get
-        End Property
         Public ReadOnly Property Handle As Handle
             Get
                 Return New Handle(Target.HandleValue)

@@ -21,9 +21,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Shared Operator <>(a As Point3d, b As Point3d) As Boolean
             Return Not a = b
         End Operator
-        Public Overrides Function ToString() As String
-            Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0},{1},{2})", X, Y, Z)
-        End Function
     End Structure
 
     Public Structure Vector3d
@@ -121,10 +118,9 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Structure CoordinateSystem3d
-        Public ReadOnly Origin As Point3d
-        Public ReadOnly Xaxis, Yaxis, Zaxis As Vector3d
-        Public Sub New(origin As Point3d, x As Vector3d, y As Vector3d, z As Vector3d)
-            Me.Origin = origin : Xaxis = x : Yaxis = y : Zaxis = z
+        Public ReadOnly Zaxis As Vector3d
+        Public Sub New(z As Vector3d)
+            Zaxis = z
         End Sub
     End Structure
 
@@ -139,7 +135,7 @@ Namespace Autodesk.AutoCAD.Geometry
             End Get
         End Property
 
-        Public Shared ReadOnly Property Identity As Matrix3d
+        Friend Shared ReadOnly Property Identity As Matrix3d
             Get
                 Return New Matrix3d()
             End Get
@@ -151,8 +147,8 @@ Namespace Autodesk.AutoCAD.Geometry
             Return r
         End Function
 
-        ''' <summary>The system whose axes are the matrix's columns; its Z axis is an entity's normal for its ECS.</summary>
-        Public Shared Function PlaneToWorld(normal As Vector3d) As Matrix3d
+        ''' <summary>The ECS of a plane: its columns are the plane's axes by the arbitrary axis rule.</summary>
+        Friend Shared Function PlaneToWorld(normal As Vector3d) As Matrix3d
             Dim z = normal.Unit, x = Vector3d.ArbitraryXAxis(normal), y = z.Cross(x)
             Dim r As New Matrix3d()
             r._m = New Double() {x.X, y.X, z.X, 0, x.Y, y.Y, z.Y, 0, x.Z, y.Z, z.Z, 0, 0, 0, 0, 1}
@@ -161,9 +157,7 @@ Namespace Autodesk.AutoCAD.Geometry
 
         Public ReadOnly Property CoordinateSystem3d As CoordinateSystem3d
             Get
-                Dim a = M
-                Return New CoordinateSystem3d(New Point3d(a(3), a(7), a(11)), New Vector3d(a(0), a(4), a(8)),
-                                              New Vector3d(a(1), a(5), a(9)), New Vector3d(a(2), a(6), a(10)))
+                Return New CoordinateSystem3d(New Vector3d(M(2), M(6), M(10)))
             End Get
         End Property
 
