@@ -52,6 +52,7 @@ Partial Public Class CutSimPaletteControl
     <UnmanagedFunctionPointer(CallingConvention.Cdecl, CharSet:=CharSet.Unicode)>
     Public Delegate Sub CutSimLogCallback(level As Integer, <MarshalAs(UnmanagedType.LPWStr)> message As String)
 
+    <UnmanagedFunctionPointer(CallingConvention.Cdecl, CharSet:=CharSet.Unicode)>
     Public Delegate Sub CutSimEventCallback(eventId As Integer, intData As Integer, <MarshalAs(UnmanagedType.LPWStr)> textData As String)
 
     <DllImport(DllName, CallingConvention:=CallingConvention.Cdecl)>
@@ -483,7 +484,7 @@ Partial Public Class CutSimPaletteControl
         If _toolLabel Is Nothing Then Return
         Dim toolText = description
         ' The engine is queried only when no text was passed and a scene exists.
-        If String.IsNullOrEmpty(toolText) AndAlso _created Then
+        If toolText Is Nothing AndAlso _created Then
             ' No description given: ask the engine for the current tool.
             Dim sb = New StringBuilder(256)
             Dim toolNo As Integer
@@ -559,7 +560,10 @@ Partial Public Class CutSimPaletteControl
         ' Pumps messages so "Simulating..." paints before the blocking native run. Queued input
         ' such as toolbar clicks is also processed here.
         Application.DoEvents()
-        If CutSim_SimulateAll() = 0 Then Return -1
+        If CutSim_SimulateAll() = 0 Then
+            _status.Text = "Simulation failed"
+            Return -1
+        End If
         Dim n = CutSim_ExportStockStl(stlOut, tolerance)
         ' Zero facets still counts as success; only a negative count is reported as failure.
         _status.Text = If(n >= 0, System.IO.Path.GetFileName(clFile) & " - simulated", "Simulation failed")
