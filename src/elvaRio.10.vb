@@ -30,22 +30,22 @@ Partial Public Class elvaRio
 
         ' When the part STL is absent, the machine folder's werkstueck.stl is deleted so the
         ' simulator does not load a part from an earlier run.
-        batcmds.WriteLine("if not exist .\" & _FileName & "_wp.stl (")
-        batcmds.WriteLine("if exist C:\Users\Public\Documents\BraviNor.Com\CutSim\mwsimfiles\xml\" & _Machine & "\werkstueck.stl (")
-        batcmds.WriteLine("del C:\Users\Public\Documents\BraviNor.Com\CutSim\mwsimfiles\xml\" & _Machine & "\werkstueck.stl")
+        batcmds.WriteLine("if not exist "".\" & _FileName & "_wp.stl"" (")
+        batcmds.WriteLine("if exist ""C:\Users\Public\Documents\BraviNor.Com\CutSim\mwsimfiles\xml\" & _Machine & "\werkstueck.stl"" (")
+        batcmds.WriteLine("del ""C:\Users\Public\Documents\BraviNor.Com\CutSim\mwsimfiles\xml\" & _Machine & "\werkstueck.stl""")
         batcmds.WriteLine("))")
         batcmds.WriteLine("")
         batcmds.WriteLine("set CONF=C:\Users\Public\Documents\BraviNor.Com\CutSim")
         batcmds.WriteLine("")
         batcmds.WriteLine("set MACHDIR= -mwsimwrkdir %CONF%\mwsimfiles\")
-        batcmds.WriteLine("set INIMACH= -initial_machine " & _Machine)
+        batcmds.WriteLine("set INIMACH= -initial_machine """ & _Machine & """")
 
 
         ' The part, stock and CL paths are relative (.\), so the batch must be run from _FileLoc,
-        ' where these files sit beside it.
-        batcmds.WriteLine("set PARTSTL=-stl .\" & _FileName & "_wp.stl")
-        batcmds.WriteLine("set STOCK=-stock  .\" & _FileName & ".stl")
-        batcmds.WriteLine("set SIMFILE=-mwsim  .\" & _FileName & ".cl")
+        ' where these files sit beside it. Names are quoted, so a space or & stays in the name.
+        batcmds.WriteLine("set PARTSTL=-stl "".\" & _FileName & "_wp.stl""")
+        batcmds.WriteLine("set STOCK=-stock  "".\" & _FileName & ".stl""")
+        batcmds.WriteLine("set SIMFILE=-mwsim  "".\" & _FileName & ".cl""")
         batcmds.WriteLine("set PARTOFFSET=-part_offset 0.0")
         batcmds.WriteLine("set PARTTOL=-part_tol 0.0010")
         batcmds.WriteLine("set BTW_COLL=-between_moves_coll_check  1")
@@ -62,7 +62,7 @@ Partial Public Class elvaRio
         batcmds.WriteLine("")
         ' The machine's original files are copied over the working folder on every launch, so any
         ' edits made there are overwritten.
-        batcmds.WriteLine("copy %CONF%\mwsimfiles\original_files\" & _Machine & "\*.* %CONF%\mwsimfiles\*.*")
+        batcmds.WriteLine("copy ""%CONF%\mwsimfiles\original_files\" & _Machine & "\*.*"" %CONF%\mwsimfiles\*.*")
         batcmds.WriteLine("")
         batcmds.WriteLine("%CONF%\Release\CimMachineSimExe.exe %MACHDIR% %INIMACH%  %PARTSTL%  %STOCK% %SIMFILE%  %PARTTOL%   %PARTOFFSET% %BTW_COLL%   %VERIFIER%  %VERIFIERGUI% %VERIFIER_RES%  ")
         batcmds.Close()
@@ -375,6 +375,9 @@ Partial Public Class elvaRio
         ' Arcs with a radius below 0.0009 * _Units are never written as moves.
         If CLA.radius < 0.0009 * _Units Then radius_less_than_105 = True
         If radius_less_than_105 = False And Not (IsNothing(nccode)) And _DisplayCLOnly = False Then
+            ' As for a first line segment, NC lines beyond one per segment go with an arc that
+            ' starts at the polyline's start point.
+            endptsame = CLA.strpt.DistanceTo(_LastPt) < 0.0001
             If endptsame = True And nccode.Count > segments.Count Then
 
                 movestr = New StringBuilder(movestr.Length)
@@ -397,7 +400,7 @@ Partial Public Class elvaRio
                     ' 180.001° or more get a negative R, and the 0.001 margin keeps an exact half
                     ' circle positive.
                     If Math.Abs(CLA.sweep * 57.29577951308232) >= 180.001 Then sdir = "-"
-                    movestr.Append("R" & sdir & FormatNumber(CLA.radius, -1).ToString(_DecsStr) & " ")
+                    movestr.Append("R" & sdir & CLA.radius.ToString(_DecsStr) & " ")
                     ' A negative bulge means clockwise.
                     If CLA.bulge < 0 Then movestr.Append("CW ")
                 End If
@@ -436,8 +439,8 @@ Partial Public Class elvaRio
                         radius_less_than_105 = True
                     End If
                 Else
-                    seg2 = segments.Item(segments.Count)
-                    If CLA.strpt.DistanceTo(CLA.endpt) > 0.001 * _Units And CLA.endpt.DistanceTo(seg2.endpt) < 0.001 * _Units Then
+                    ' The last segment may be a line or an arc; both have an end point.
+                    If CLA.strpt.DistanceTo(CLA.endpt) > 0.001 * _Units And CLA.endpt.DistanceTo(segments.Item(segments.Count).endpt) < 0.001 * _Units Then
                     Else
                         radius_less_than_105 = True
                     End If

@@ -174,8 +174,7 @@ Partial Public Class elvaRio
                     ' CLOSED.
                     If IsNothing(NCCode) And Not IsNothing(_LastPt) AndAlso _LastPt.DistanceTo(pt) < 0.0001 Then
                         If Not IsNothing(firstPtXdata) Then
-                            sb = firstPtXdata.Item(1)
-                            If sb.ToString.ToUpper <> "CLOSED" Then
+                            If CStr(firstPtXdata.Item(1)).ToUpper <> "CLOSED" Then
                                 isOutside = True
                             End If
                         End If
@@ -381,7 +380,7 @@ Partial Public Class elvaRio
 
             _LastPt = lastProcessedPt
 
-            _LastEndPt = pt
+            _LastEndPt = ept
 
         Catch ex As Exception
             MsgBox("elvaRio:CL_3DPolyline_to_MW - Error in building mw_3Dpolyline data.", MsgBoxStyle.Critical)

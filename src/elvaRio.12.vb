@@ -25,7 +25,7 @@ Partial Public Class elvaRio
 		Dim ZALRELIOToolTaperAngle As Double
 		Dim ZALRELIOToolCornerRadiusType As Double
 		Dim ZALRELIOToolFluteLength As Double
-		Dim ZALRELIOToolShoudlerLength As String = ""
+		Dim ZALRELIOToolShoudlerLength As Double
 		Dim ZALRELIOCutDepth As Single = 0.0
 
 		Dim typecode As Int16
@@ -240,11 +240,11 @@ Partial Public Class elvaRio
 										End If
 										If tmparr.Length > 2 Then
 											ZALRELIOToolFluteLength = Convert.ToDouble(tmparr(2))
-											ZALRELIOToolShoudlerLength = tmparr(3)
-											ToolCornerRadius = Convert.ToDouble(tmparr(4))
+											If tmparr.Length > 3 Then ZALRELIOToolShoudlerLength = tmparr(3)
+											If tmparr.Length > 4 Then ToolCornerRadius = Convert.ToDouble(tmparr(4))
 										Else
 											ZALRELIOToolFluteLength = 0.0
-											ZALRELIOToolShoudlerLength = ""
+											ZALRELIOToolShoudlerLength = 0.0
 											ToolCornerRadius = 0.0
 										End If
 									Else
@@ -293,7 +293,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 21 Or ZALRELIOToolType = 22 Then
@@ -313,34 +313,34 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 23 Then
 												Try
-													If tmparr.Length = 1 Then
+													If tmparr.Length >= 1 Then
 														If tmparr(0) = "" Then
 															ZALRELIOToolTaperAngle = 45.0
 														Else
-															ZALRELIOToolCornerRadiusType = Convert.ToDouble(tmparr(0))
+															ZALRELIOToolTaperAngle = Convert.ToDouble(tmparr(0))
 														End If
 													End If
-													If tmparr.Length = 2 Then
+													If tmparr.Length >= 2 Then
 														If tmparr(1) = "" Then
 															ZALRELIOToolCornerRadiusType = 0.5
 														Else
-															ZALRELIOToolFluteLength = Convert.ToDouble(tmparr(1))
+															ZALRELIOToolCornerRadiusType = Convert.ToDouble(tmparr(1))
 														End If
 													End If
 													If tmparr.Length >= 3 Then
 														If tmparr(2) = "" Then
 															ZALRELIOToolFluteLength = 4.0
 														Else
-															ToolCornerRadius = Convert.ToDouble(tmparr(2))
+															ZALRELIOToolFluteLength = Convert.ToDouble(tmparr(2))
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 25 Then
@@ -368,7 +368,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 26 Then
@@ -402,7 +402,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 27 Then
@@ -443,7 +443,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 28 Then
@@ -491,7 +491,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											ElseIf ZALRELIOToolType = 31 Then
@@ -525,7 +525,7 @@ Partial Public Class elvaRio
 														End If
 													End If
 												Catch ex As Exception
-
+													MsgBox("Cutsim Error:, ToolType data." & vbCrLf & ex.Message & vbCrLf & inx)
 												End Try
 
 											End If
@@ -648,12 +648,9 @@ Partial Public Class elvaRio
 						.ToolType = ZALRELIOToolType
 						.ToolTaperAngle = ZALRELIOToolTaperAngle
 						.ToolCornerRadius = ToolCornerRadius
-						' These three assignments take their values from differently named locals,
-						' so changing them changes what the simulation receives as corner radius
-						' type, flute length and shoulder length.
-						.ToolCornerRadiusType = ZALRELIOToolShoudlerLength
-						.ToolFluteLength = ZALRELIOToolCornerRadiusType
-						.ToolShoulderLength = ZALRELIOToolFluteLength
+						.ToolCornerRadiusType = ZALRELIOToolCornerRadiusType
+						.ToolFluteLength = ZALRELIOToolFluteLength
+						.ToolShoulderLength = ZALRELIOToolShoudlerLength
 						.CutDepth = ZALRELIOCutDepth
 					End With
 

@@ -269,6 +269,17 @@ Partial Public Class elvaRio
                                 segment = CL_Arc_to_CL(NetArgs, inx, layer, segments)
                             Case 3
                                 plVertexLoc = 7
+                                ' A type 3 vertex holds no segment: skip its group to the next
+                                ' vertex's 5016 or the closing 5017.
+                                Dim depth As Integer = 1
+                                Do While depth > 0
+                                    inx = inx + 1
+                                    codeType = CType(NetArgs.GetValue(inx), TypedValue).TypeCode
+                                    If codeType = 5016 Then depth += 1
+                                    If codeType = 5017 Then depth -= 1
+                                Loop
+                                inx = inx + 1
+                                segment = Nothing
                             Case Else
                                 MsgBox("elvaRio:CL_2DPolyline - Error unknown type.", vbCritical)
                                 ' An unknown vertex type abandons the whole polyline and leaves
@@ -277,7 +288,7 @@ Partial Public Class elvaRio
                         End Select
                     End If
 
-                    segments.Add(segment)
+                    If segment IsNot Nothing Then segments.Add(segment)
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
                     If codeType = 5017 Then

@@ -231,6 +231,7 @@ Partial Public Class elvaRio
                     ' If the item after the point is not 5019, nine items are skipped to reach the
                     ' 1001 application name. Only extended data under NCPOLARIS_POST is collected.
                     If TC <> 5019 Then
+                        XData = Nothing
                         inx += 9 'skip the vertex data
                         tmpTypedVal = NetArgs.GetValue(inx)
                         TypedVal = tmpTypedVal

@@ -32,6 +32,9 @@ Partial Public Class elvaRio
 
         Try
             Dim LispArray As Array = LispArgs.AsArray
+            ' Arguments from the eighth on are optional: missing ones read as nil and take their
+            ' defaults.
+            If LispArray.Length >= 7 AndAlso LispArray.Length < 17 Then LispArray = LispArgs.AsArray.Concat(Enumerable.Repeat(New TypedValue(LispDataType.Nil), 17 - LispArray.Length)).ToArray()
             Select Case CType(LispArray.GetValue(0), TypedValue).TypeCode
                 Case LispDataType.Text
                     ' i records how far the argument checks got and is shown as "Level" in the
@@ -172,9 +175,8 @@ Partial Public Class elvaRio
                                                                         GetZALRELIOCutBlocksData(LispArray, 16)
                                                                 End Select
                                                             Else
-                                                                ' A failed check only sets the nil return and shows
-                                                                ' a message. Execution still continues below the Try
-                                                                ' with whatever fields were set before the failure.
+                                                                ' A failed check sets the nil return and shows a
+                                                                ' message; the open then stops below the Try.
                                                                 MsgBox("Cutsim Error: - Seventh Parameter is not the Automation Flag.", MsgBoxStyle.Critical)
                                                                 typedReturnValue = New ResultBuffer(New TypedValue(LispDataType.Nil))
                                                             End If
@@ -208,6 +210,7 @@ Partial Public Class elvaRio
             MsgBox("Cutsim Error: - Cannot read CL data. Level " & i.ToString & vbCrLf & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical)
             typedReturnValue = New ResultBuffer(New TypedValue(LispDataType.Nil))
         End Try
+        If typedReturnValue.AsArray()(0).TypeCode = LispDataType.Nil Then Return typedReturnValue
 
 
         ' The pseudo-machine FROMSURFCUT is replaced by a unit-specific placeholder machine.
@@ -330,7 +333,7 @@ Partial Public Class elvaRio
             If toolDictionary.ContainsKey(CutBlk.ToolName) = False Then
                 newTool.Number = CutBlk.ToolNumber
                 newTool.Diameter = CutBlk.ToolDiameter
-                newTool.TipAngle = CutBlk.ToolTipAngle
+                newTool.TipAngle = If(CutBlk.ToolTipAngle > 10 And Int(CutBlk.ToolTipAngle), CutBlk.ToolTipAngle, 0.0)
                 If _HasDrillBlock = True Then newTool.Diameter = CheckDrillBlockDiameter(CutBlk.ToolNumber, CutBlk.ToolDiameter)
                 newTool.CornerRadius = CutBlk.ToolCornerRadius
                 newTool.Length = CutBlk.ToolLength

@@ -373,8 +373,8 @@ Partial Public Class elvaRio
     End Sub
 
     ''' <summary>
-    ''' Writes the workpiece as an STL file. It is shifted the same way as the stock when its own
-    ''' min has a negative coordinate.
+    ''' Writes the workpiece as an STL file, shifted by the stock's shift vec3D so that the two
+    ''' files line up; the stock's dimensions and origin stay as the stock set them.
     ''' </summary>
     Private Sub STLOUT_WorkPiece(ByVal sol As Solid3d, ByVal vec3D As Vector3d)
 
@@ -408,19 +408,15 @@ Partial Public Class elvaRio
             Else
                 Zaxis = 0
             End If
-            vec3D = New Vector3d(Xaxis, Yaxis, Zaxis)
             directionVector = vec3D
             displacementMatrix = Matrix3d.Displacement(directionVector)
             sol.TransformBy(displacementMatrix)
             objextent = sol.MassProperties.Extents
             ptMin = objextent.MinPoint
             ptMax = objextent.MaxPoint
-            _XDIM = Math.Abs(ptMax.X - ptMin.X)
-            _YDIM = Math.Abs(ptMax.Y - ptMin.Y)
-            _ZDIM = Math.Abs(ptMax.Z - ptMin.Z)
-            _ORIGIN = New Point3d(-Xaxis, -Yaxis, -Zaxis)
         Else
             displacementMatrix = Matrix3d.Displacement(vec3D)
+            sol.TransformBy(displacementMatrix)
         End If
 
         _FileLoc = _FileLoc.Replace("/", "\")
@@ -448,18 +444,20 @@ Partial Public Class elvaRio
 
             _FileLoc = _FileLoc.Replace("/", "\")
             SW = New StreamWriter(_FileLoc & _FileName & ".cl")
+            Using SW
 
-            For Each Line In _MWCLDataCol
-                ' One trailing newline and trailing blanks are stripped, so WriteLine does not
-                ' produce empty lines.
-                If Line.EndsWith(Environment.NewLine) Then
-                    Line = Line.Remove(Line.LastIndexOf(Environment.NewLine))
-                End If
-                SW.WriteLine(Line.TrimEnd)
-            Next
+                For Each Line In _MWCLDataCol
+                    ' One trailing newline and trailing blanks are stripped, so WriteLine does not
+                    ' produce empty lines.
+                    If Line.EndsWith(Environment.NewLine) Then
+                        Line = Line.Remove(Line.LastIndexOf(Environment.NewLine))
+                    End If
+                    SW.WriteLine(Line.TrimEnd)
+                Next
 
-            SW.Close()
-            SW.Dispose()
+                SW.Close()
+                SW.Dispose()
+            End Using
 
         Catch ex As System.Exception
 

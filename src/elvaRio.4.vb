@@ -40,7 +40,7 @@ ByVal dz As Double)
             Else
                 rotaryval = 0
             End If
-            If _CurrentHead.Axis.Count >= 4 And _CurrentHead.Axis.Item(4).Z < 0 Then
+            If _CurrentHead.Axis.Count >= 4 AndAlso _CurrentHead.Axis.Item(4).Z < 0 Then
             End If
         End If
 

@@ -127,9 +127,9 @@ Partial Public Class elvaRio
             'get the NC code data for the next cut block
             cutBlkData = _CutBlkDataCol(blkToUse)
             _CutDepth = cutBlkData.CutDepth
-            ' The block is removed only when its tool number matches. A block matched by
-            ' description alone stays first in the collection and is read again on the next call.
-            If cutBlkData.ToolNumber = _CurrentTool.Number Then
+            ' The block is removed only when its tool matches the current tool, by number or by
+            ' description.
+            If cutBlkData.ToolNumber = _CurrentTool.Number Or cutBlkData.ToolName = _CurrentTool.Description Then
                 'Remove the cut data block data from the collection
                 _CutBlkDataCol.Remove(blkToUse)
             End If
@@ -490,6 +490,8 @@ Partial Public Class elvaRio
                 _MWCLDataCol.Add("MW_TOOL_NUMBER " & _CurrentTool.Number)
                 _MWCLDataCol.Add("MW_TOOL_COMMENT " & _quote & _CurrentTool.Description & _quote)
                 Dim savedTool As MWTool = _CurrentTool
+                Holder = _HolderFactor
+                Arbor = _ArborFactor
 
                 If Not IsNothing(_CurrentTool.ToolAggregateToolNumbers) Then
                     _HolderFactor = 1
@@ -517,9 +519,7 @@ Partial Public Class elvaRio
                     If Not IsNothing(_CurrentTool.ToolAggregateToolNumbers) Then
                         'Output tools for each drill spindle on the tool
                         For Each toolno In _CurrentTool.ToolAggregateToolNumbers
-                            ' Head still holds the last head examined by the searches above; that
-                            ' is the chosen head only when a search stopped on it.
-                            _CurrentTool.Diameter = GetAggregateDiameter(Head, startPt, toolno)
+                            _CurrentTool.Diameter = GetAggregateDiameter(_CurrentHead, startPt, toolno)
                             _CurrentTool.Number = toolno
                             _CurrentTool.CornerRadius = 0
                             _MWCLDataCol.Add("MW_TOOL_NAME " & toolno)

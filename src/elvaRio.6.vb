@@ -167,91 +167,92 @@ Partial Public Class elvaRio
         Dim workDB As Database = HostApplicationServices.WorkingDatabase
         Dim workED As Editor = Application.DocumentManager.GetDocument(workDB).Editor
 
-        Dim workTrans As Transaction = workDB.TransactionManager.StartTransaction()
+        Using workTrans As Transaction = workDB.TransactionManager.StartTransaction()
 
-        If _HasDrillBlock Then
-            NewSS = _DrillBlockSS
-            If Not NewSS Is Nothing Then
-                If NewSS.Count > 0 Then
-                    For i = 0 To NewSS.Count - 1
-                        Dim objID As ObjectId
-                        objID = NewSS.Item(i).ObjectId
-                        Dim CircleOBJ As Circle = objID.GetObject(OpenMode.ForRead)
-                        ' The layer is uppercased before comparing, so AggregateNumber must use
-                        ' uppercase letters to match. For example, "TOOL_" & "7" matches a layer
-                        ' named tool_7.
-                        If CircleOBJ.Layer.ToUpper = "TOOL_" & AggregateNumber Then
-                            DIAMETER = CircleOBJ.Diameter
-                            ' The diameter is cached under the aggregate number. VB Collection
-                            ' keys ignore case.
-                            If Not _DrillDiameters.Contains(AggregateNumber) Then _DrillDiameters.Add(DIAMETER, AggregateNumber)
-                            FoundDrillCircle = True
-                            Exit For 'exit for loop of NewSS
+            If _HasDrillBlock Then
+                NewSS = _DrillBlockSS
+                If Not NewSS Is Nothing Then
+                    If NewSS.Count > 0 Then
+                        For i = 0 To NewSS.Count - 1
+                            Dim objID As ObjectId
+                            objID = NewSS.Item(i).ObjectId
+                            Dim CircleOBJ As Circle = objID.GetObject(OpenMode.ForRead)
+                            ' The layer is uppercased before comparing, so AggregateNumber must use
+                            ' uppercase letters to match. For example, "TOOL_" & "7" matches a layer
+                            ' named tool_7.
+                            If CircleOBJ.Layer.ToUpper = "TOOL_" & AggregateNumber Then
+                                DIAMETER = CircleOBJ.Diameter
+                                ' The diameter is cached under the aggregate number. VB Collection
+                                ' keys ignore case.
+                                If Not _DrillDiameters.Contains(AggregateNumber) Then _DrillDiameters.Add(DIAMETER, AggregateNumber)
+                                FoundDrillCircle = True
+                                Exit For 'exit for loop of NewSS
+                            End If
+                        Next
+                    End If
+                End If
+            End If
+
+            If Not FoundDrillCircle Then 'using drill fence select if can't get circle off of object layer
+
+                'determine spacial relationship between two heads -just needs to be relatively close
+                Tool1 = _CurrentHead.Tools(_CurrentTool.Number)
+                P1 = New Point3d(Tool1.X, Tool1.Y, 0) 'This is not the midpoint
+                Tool2 = _CurrentHead.Tools(AggregateNumber)
+                P2 = New Point3d(Tool2.X, Tool2.Y, 0)
+                Dx = P2.X - P1.X
+                Dy = P2.Y - P1.Y
+
+                'find points to establish fence around drillpt. DrillPt is approximately in a center of the toolcluster - the drills are just too small to make out in the AutoCad dwg
+
+                PDrill1 = New Point3d(DrillPt.X + Dx, DrillPt.Y + Dy, 0)
+                ' The fence runs from DrillPt + D to DrillPt + 2D, where D is the offset from the
+                ' current tool to the aggregate tool. For example, tools at (0,0) and (32,0) with
+                ' DrillPt (100,50) give a fence from (132,50) to (164,50).
+                PDrill2 = New Point3d(PDrill1.X + Dx, PDrill1.Y + Dy, 0)
+
+                FencePts.Add(PDrill1)
+                FencePts.Add(PDrill2)
+
+                'copy drillPt to sample to other drill tool P1.Z
+                PDrill3 = PDrill2
+
+                sResult = workED.SelectFence(FencePts, oFilter)
+                ' When nothing crosses the fence, DIAMETER stays the current tool's diameter and
+                ' nothing is cached, so the next call searches again.
+                If Not IsNothing(sResult.Value) Then
+                    NewSS = sResult.Value
+                    Dim ObjIDcol As New ObjectIdCollection(NewSS.GetObjectIds())
+                    Dim AcadOBJ As Entity
+                    For Each obj In ObjIDcol
+                        Dim objID As ObjectId = obj
+                        AcadOBJ = workTrans.GetObject(objID, OpenMode.ForRead)
+                        If AcadOBJ.GetType().Name.ToUpper() = "CIRCLE" Then
+                            Dim CircleOBJ As Circle = AcadOBJ
+                            Dim PC As Point3d = CircleOBJ.Center
+
+                            ' Only a circle centred within 0.01 of the far fence end is taken, as
+                            ' (164,50) in the example above; Z is not compared.
+                            If Math.Abs(PDrill3.X - PC.X) < 0.01 And Math.Abs(PDrill3.Y - PC.Y) < 0.01 Then
+                                DIAMETER = CircleOBJ.Diameter
+                                If Not _DrillDiameters.Contains(AggregateNumber) Then
+                                    _DrillDiameters.Add(DIAMETER, AggregateNumber)
+                                    ' Either branch ends the search; the first matching circle decides
+                                    ' the diameter.
+                                    Exit For 'from for loop
+                                Else
+                                    Exit For
+                                End If
+
+                            End If
                         End If
                     Next
                 End If
             End If
-        End If
 
-        If Not FoundDrillCircle Then 'using drill fence select if can't get circle off of object layer
-
-            'determine spacial relationship between two heads -just needs to be relatively close
-            Tool1 = _CurrentHead.Tools(_CurrentTool.Number)
-            P1 = New Point3d(Tool1.X, Tool1.Y, 0) 'This is not the midpoint
-            Tool2 = _CurrentHead.Tools(AggregateNumber)
-            P2 = New Point3d(Tool2.X, Tool2.Y, 0)
-            Dx = P2.X - P1.X
-            Dy = P2.Y - P1.Y
-
-            'find points to establish fence around drillpt. DrillPt is approximately in a center of the toolcluster - the drills are just too small to make out in the AutoCad dwg
-
-            PDrill1 = New Point3d(DrillPt.X + Dx, DrillPt.Y + Dy, 0)
-            ' The fence runs from DrillPt + D to DrillPt + 2D, where D is the offset from the
-            ' current tool to the aggregate tool. For example, tools at (0,0) and (32,0) with
-            ' DrillPt (100,50) give a fence from (132,50) to (164,50).
-            PDrill2 = New Point3d(PDrill1.X + Dx, PDrill1.Y + Dy, 0)
-
-            FencePts.Add(PDrill1)
-            FencePts.Add(PDrill2)
-
-            'copy drillPt to sample to other drill tool P1.Z
-            PDrill3 = PDrill2
-
-            sResult = workED.SelectFence(FencePts, oFilter)
-            ' When nothing crosses the fence, DIAMETER stays the current tool's diameter and
-            ' nothing is cached, so the next call searches again.
-            If Not IsNothing(sResult.Value) Then
-                NewSS = sResult.Value
-                Dim ObjIDcol As New ObjectIdCollection(NewSS.GetObjectIds())
-                Dim AcadOBJ As Entity
-                For Each obj In ObjIDcol
-                    Dim objID As ObjectId = obj
-                    AcadOBJ = workTrans.GetObject(objID, OpenMode.ForRead)
-                    If AcadOBJ.GetType().Name.ToUpper() = "CIRCLE" Then
-                        Dim CircleOBJ As Circle = AcadOBJ
-                        Dim PC As Point3d = CircleOBJ.Center
-
-                        ' Only a circle centred within 0.01 of the far fence end is taken, as
-                        ' (164,50) in the example above; Z is not compared.
-                        If Math.Abs(PDrill3.X - PC.X) < 0.01 And Math.Abs(PDrill3.Y - PC.Y) < 0.01 Then
-                            DIAMETER = CircleOBJ.Diameter
-                            If Not _DrillDiameters.Contains(AggregateNumber) Then
-                                _DrillDiameters.Add(DIAMETER, AggregateNumber)
-                                ' Either branch ends the search; the first matching circle decides
-                                ' the diameter.
-                                Exit For 'from for loop
-                            Else
-                                Exit For
-                            End If
-
-                        End If
-                    End If
-                Next
-            End If
-        End If
-
-        workTrans.Commit()
-        workTrans.Dispose()
+            workTrans.Commit()
+            workTrans.Dispose()
+        End Using
 
         GetAggregateDiameter = DIAMETER
 
@@ -260,7 +261,7 @@ Partial Public Class elvaRio
     Private Sub GetDrillBlockSelectionSet()
         'gets a selection set of circles in TOOL_## layers and assigns to _DrillBlockSS
         DWG = Application.DocumentManager.MdiActiveDocument
-        DWG.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, True)
+        Dim docLock As DocumentLock = DWG.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, True)
         DB = DWG.Database
         ED = DWG.Editor
         TransMan = DWG.TransactionManager
@@ -287,6 +288,7 @@ Partial Public Class elvaRio
         Trans.Commit()
         Trans.Dispose()
         TransMan.Dispose()
+        docLock.Dispose()
 
     End Sub
 
@@ -586,7 +588,7 @@ Partial Public Class elvaRio
                         'get all circles with layers starling with TOOL_ - only select the first item in layer becuase all the drills are aligned with the current head
                         'currently axis A is 0 so no point transforms are required.
                         DWG = Application.DocumentManager.MdiActiveDocument
-                        DWG.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, True)
+                        Dim docLock As DocumentLock = DWG.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, True)
                         DB = DWG.Database
                         ED = DWG.Editor
                         TransMan = DWG.TransactionManager
@@ -611,6 +613,7 @@ Partial Public Class elvaRio
                         Next
                         Trans.Commit()
                         Trans.Dispose()
+                        docLock.Dispose()
                         ' DrillBlock is added after Main, so Item(1), used for the limits below,
                         ' stays Main.
                         MachHeads.Add(Head, Head.Name)

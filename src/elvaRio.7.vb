@@ -98,9 +98,10 @@ Partial Public Class elvaRio
                         _CutCompInProgress = False
                     End If
                 End If
-                ' "DRILLUPOFF" is excluded by exact match. A new tool line clears slaveData so
-                ' that TSLAVE entries belong only to the latest tool.
-                If (n.ToUpper.StartsWith("MAINTOOL") Or n.ToUpper.StartsWith("TOOL") Or n.ToUpper.StartsWith("DRILL") Or n.ToUpper.StartsWith("HDRILL")) And Not n = "DRILLUPOFF" Then
+                ' "DRILLUPOFF" is excluded by exact match and a "TOOL_IJK" vector line by its
+                ' prefix. A new tool line clears slaveData so that TSLAVE entries belong only to
+                ' the latest tool.
+                If (n.ToUpper.StartsWith("MAINTOOL") Or n.ToUpper.StartsWith("TOOL") Or n.ToUpper.StartsWith("DRILL") Or n.ToUpper.StartsWith("HDRILL")) And Not n = "DRILLUPOFF" And Not n.ToUpper.StartsWith("TOOL_IJK") Then
                     slaveData = Nothing
                     toolNumber = n.Replace("MAINTOOL", "")
                     ' "TOOL/" is removed before "TOOL", and "HDRILL" before "DRILL", so "HDRILL/5"
@@ -382,9 +383,9 @@ Partial Public Class elvaRio
         End Select
         ToolDiameter = _CurrentTool.Diameter
         ToolLength = _CurrentTool.Length
-        ' A length below 0.875 × _Units becomes a flat 4, which is not scaled.
+        ' A length below 0.875 × _Units becomes 4 × _Units (4 in or 101.6 mm).
         If ToolLength < (ToolHolderLength + ToolArborLength + ToolShoulderLength) Then
-            ToolLength = 4 'in or mm
+            ToolLength = 4 * _Units
         End If
 
         If _CurrentHead.Name.ToUpper.Contains("SAW") Then
@@ -399,7 +400,7 @@ Partial Public Class elvaRio
         Else
             Select Case _CurrentTool.ToolType
                 Case MillType.Taper_Mill
-                    ' The factors are set to 1 here and stay at 1 for every later tool.
+                    ' The factors are set to 1 for this tool; the header restores them after it.
                     _HolderFactor = 1
                     _ArborFactor = 1
                     ' Flute length is the radius divided by the tangent of the taper (degrees to

@@ -42,85 +42,87 @@ Partial Public Class elvaRio
             Dim acDoc As Document = Core.Application.DocumentManager.GetDocument(acCurDb)
 
 
-            Dim activeTransaction As Transaction = acCurDb.TransactionManager.StartTransaction()
-
-            Dim blockTable As BlockTable = CType(acDoc.Database.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)
-
-            ' If the block is not in the drawing, it is loaded from a DWG with the same name.
-            ' FindFile throws when that file cannot be located, which makes this function return
-            ' False.
-            If CType(blockTable, SymbolTable).Has(tool.ToolSimBlockName) = False Then
-
-                bToolDef = True
-
-                Try
-                    sFullPath = HostApplicationServices.Current.FindFile("C:\Users\Public\Documents\BraviNor.Com\CutSim\Tools\" & tool.ToolSimBlockName & ".dwg", acCurDb, FindFileHint.Default)
-                Catch ex As System.Exception
-                    bToolDef = False
-                End Try
-
-
-                If bToolDef Then
-                    sFullPath = sFullPath.Replace("\", "/")
-
-                    Try
-
-                        ' The side database has no default drawing and no document. Insert copies
-                        ' its contents into the current drawing as a block named after the tool.
-                        Dim db1 As New Database(False, True)
-                        db1.ReadDwgFile(sFullPath, FileShare.Read, False, "")
-                        acDoc.Database.Insert(tool.ToolSimBlockName, db1, False)
-                        db1.Dispose()
-
-                    Catch ex As System.Exception
-                        ' The transaction is committed on every early exit so that it is always
-                        ' ended before the function returns.
-                        activeTransaction.Commit()
-                        activeTransaction.Dispose()
-                        BuildToolDefUsingSimBlk = False
-                        Exit Function
-                    End Try
-                Else
-                    activeTransaction.Commit()
-                    activeTransaction.Dispose()
-                    BuildToolDefUsingSimBlk = False
-                    Exit Function
-                End If
-            End If
-
-
-            Dim curr_blockTblRec As BlockTableRecord = CType(CType(blockTable, SymbolTable)(tool.ToolSimBlockName).GetObject(OpenMode.ForRead), BlockTableRecord)
-            Dim curr_BlkTblRecs_Entities As BlockTableRecordEnumerator = curr_blockTblRec.GetEnumerator()
-
             Dim ent As Entity
             Dim acPoly As Polyline
             Dim PolyEnts As New Collection
 
-            Do While curr_BlkTblRecs_Entities.MoveNext()
+            Using activeTransaction As Transaction = acCurDb.TransactionManager.StartTransaction()
 
-                ' Entities are opened for write because ReverseCurve changes them. The commit
-                ' below keeps the reversed direction in the block.
-                ent = CType(curr_BlkTblRecs_Entities.Current.GetObject(OpenMode.ForWrite), Entity)
+                Dim blockTable As BlockTable = CType(acDoc.Database.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)
+
+                ' If the block is not in the drawing, it is loaded from a DWG with the same name.
+                ' FindFile throws when that file cannot be located, which makes this function return
+                ' False.
+                If CType(blockTable, SymbolTable).Has(tool.ToolSimBlockName) = False Then
+
+                    bToolDef = True
+
+                    Try
+                        sFullPath = HostApplicationServices.Current.FindFile("C:\Users\Public\Documents\BraviNor.Com\CutSim\Tools\" & tool.ToolSimBlockName & ".dwg", acCurDb, FindFileHint.Default)
+                    Catch ex As System.Exception
+                        bToolDef = False
+                    End Try
 
 
-                ' The type name is compared, so only the lightweight Polyline class counts. Other
-                ' entities in the block, including Polyline2d and Polyline3d, are ignored.
-                If CType(ent.GetType, Type).Name.ToUpper = "POLYLINE" Then
-                    acPoly = CType(ent, Polyline)
+                    If bToolDef Then
+                        sFullPath = sFullPath.Replace("\", "/")
 
-                    ' Every profile is made to run from lower Y to higher Y. The section selection
-                    ' below relies on comparing start Y values.
-                    If acPoly.StartPoint.Y > acPoly.EndPoint.Y Then
-                        acPoly.ReverseCurve()
+                        Try
+
+                            ' The side database has no default drawing and no document. Insert copies
+                            ' its contents into the current drawing as a block named after the tool.
+                            Using db1 As New Database(False, True)
+                                db1.ReadDwgFile(sFullPath, FileShare.Read, False, "")
+                                acDoc.Database.Insert(tool.ToolSimBlockName, db1, False)
+                            End Using
+
+                        Catch ex As System.Exception
+                            ' The transaction is committed on every early exit so that it is always
+                            ' ended before the function returns.
+                            activeTransaction.Commit()
+                            activeTransaction.Dispose()
+                            BuildToolDefUsingSimBlk = False
+                            Exit Function
+                        End Try
+                    Else
+                        activeTransaction.Commit()
+                        activeTransaction.Dispose()
+                        BuildToolDefUsingSimBlk = False
+                        Exit Function
                     End If
-
-                    PolyEnts.Add(acPoly)
                 End If
-            Loop
 
 
-            activeTransaction.Commit()
-            activeTransaction.Dispose()
+                Dim curr_blockTblRec As BlockTableRecord = CType(CType(blockTable, SymbolTable)(tool.ToolSimBlockName).GetObject(OpenMode.ForRead), BlockTableRecord)
+                Dim curr_BlkTblRecs_Entities As BlockTableRecordEnumerator = curr_blockTblRec.GetEnumerator()
+
+
+                Do While curr_BlkTblRecs_Entities.MoveNext()
+
+                    ' Entities are opened for write because ReverseCurve changes them. The commit
+                    ' below keeps the reversed direction in the block.
+                    ent = CType(curr_BlkTblRecs_Entities.Current.GetObject(OpenMode.ForWrite), Entity)
+
+
+                    ' The type name is compared, so only the lightweight Polyline class counts. Other
+                    ' entities in the block, including Polyline2d and Polyline3d, are ignored.
+                    If CType(ent.GetType, Type).Name.ToUpper = "POLYLINE" Then
+                        acPoly = CType(ent, Polyline)
+
+                        ' Every profile is made to run from lower Y to higher Y. The section selection
+                        ' below relies on comparing start Y values.
+                        If acPoly.StartPoint.Y > acPoly.EndPoint.Y Then
+                            acPoly.ReverseCurve()
+                        End If
+
+                        PolyEnts.Add(acPoly)
+                    End If
+                Loop
+
+
+                activeTransaction.Commit()
+                activeTransaction.Dispose()
+            End Using
 
 
             If PolyEnts.Count = 0 Then
@@ -168,7 +170,7 @@ Partial Public Class elvaRio
                 dYorig = acPoly.StartPoint.Y
 
                 If _MachineInformation.HasAdapter Then
-                    dAdapterLen = dYorig - acPoly.EndPoint.Y
+                    dAdapterLen = acPoly.EndPoint.Y - dYorig
                     ' With an adapter, the cutting section plus 0.875 must fit within the head's Z
                     ' shift. Otherwise no definition is written.
                     If dAdapterLen + 0.875 > _CurrentHead.Z_Shift Then
@@ -403,11 +405,12 @@ Partial Public Class elvaRio
                         cw = toolPoly.GetArcSegment2dAt(b).IsClockWise
 
                         ' A bulge magnitude of 1 or more means the arc spans at least half a
-                        ' circle. Such an arc is written as two arcs joined at vertex1, and the
-                        ' second arc then starts from vertex1.
+                        ' circle. Such an arc is written as two arcs joined at vertex1, its
+                        ' midpoint (pt1 turned about the centre by half the sweep, 2 atan(bulge)),
+                        ' and the second arc then starts from vertex1.
                         If Math.Abs(bulge) = 1 Or Math.Abs(bulge) > 1 Then
-                            Dim RotVector As Vector2d = VertexCenter.GetVectorTo(Vertex2)
-                            Dim Rotangle As Double = RotVector.Angle
+                            Dim RotVector As Vector2d = VertexCenter.GetVectorTo(pt1)
+                            Dim Rotangle As Double = RotVector.Angle + 2 * Math.Atan(bulge)
                             vertex1 = New Point2d(VertexCenter.X + r * Math.Cos(Rotangle), VertexCenter.Y + r * Math.Sin(Rotangle))
                             Vertex2 = New Point2d((pt1.X + vertex1.X) / 2, (pt1.Y + vertex1.Y) / 2)
                             dist = Math.Abs(r - VertexCenter.GetDistanceTo(Vertex2))
@@ -441,7 +444,7 @@ Partial Public Class elvaRio
                             dist = -dist
                         End If
 
-                        If b = 0 Then
+                        If b = 0 And Math.Abs(bulge) < 1 Then
                             sLine = "MW_POINT " & FormatNumber((pt1.X - Xorigin) * 2, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " " & FormatNumber((pt1.Y - Yorigin), _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             CreateToolDef.Add(sLine)
                         End If

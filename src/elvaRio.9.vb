@@ -49,10 +49,10 @@ Partial Public Class elvaRio
 								ElseIf _ORIGIN.X < _maxX - 0.001 * _Units And _ORIGIN.Y > _maxY - 0.001 * _Units Then
 									pt1 = New Point3d(0, -(_maxY - _minY), _minZ)
 								Else
-									pt1 = New Point3d(_ORIGIN.X - _minX, _ORIGIN.Y - _minY, _minZ)
+									pt1 = New Point3d(_minX - _ORIGIN.X, _minY - _ORIGIN.Y, _minZ)
 								End If
 							Else
-								pt1 = New Point3d(_ORIGIN.X - _minX, _ORIGIN.Y - _minY, _minZ)
+								pt1 = New Point3d(_minX - _ORIGIN.X, _minY - _ORIGIN.Y, _minZ)
 							End If
 						Else
 							pt1 = New Point3d(_minX, _minY, _minZ)
@@ -236,13 +236,14 @@ Partial Public Class elvaRio
 				' stock file of the same job.
 				If FromSurfCut Then STL_FileAlias = "_sk"
 				' StreamWriter creates the file or overwrites an existing one.
-				Dim objwriter As New System.IO.StreamWriter(_FileLoc & _FileName & STL_FileAlias & ".stl")
-				For Each row In col1
-					strLine = row
-					objwriter.WriteLine(strLine)
-				Next
-				objwriter.Close()
-				objwriter.Dispose()
+				Using objwriter As New System.IO.StreamWriter(_FileLoc & _FileName & STL_FileAlias & ".stl")
+					For Each row In col1
+						strLine = row
+						objwriter.WriteLine(strLine)
+					Next
+					objwriter.Close()
+					objwriter.Dispose()
+				End Using
 			Catch ex As System.Exception
 				' Any failure while computing or writing shows this message and returns False. A
 				' partly written file may remain.

@@ -183,7 +183,7 @@ Partial Public Class elvaRio
             Dim startInfo As ProcessStartInfo = New ProcessStartInfo(_FileLoc + _FileName + ".bat", "") With {
                 .WorkingDirectory = _FileLoc
             }
-            Process.Start(startInfo)
+            Process.Start(startInfo)?.Dispose()
         End If
 
     End Sub
@@ -211,10 +211,10 @@ Partial Public Class elvaRio
 
             ' Workpiece, stock and toolpath share one base name. For example, FileLoc "C:\Jobs\"
             ' and FileName "Part1" give Part1_wp.stl, Part1_sk.stl and Part1.cl in that folder.
-            Dim cStr3 As String = "-stl" & " " & _FileLoc & _FileName + "_wp.stl"
-            Dim cStr4 As String = "-stock" & " " & _FileLoc & _FileName + "_sk.stl"
+            Dim cStr3 As String = "-stl" & " " & _quote & _FileLoc & _FileName + "_wp.stl" & _quote
+            Dim cStr4 As String = "-stock" & " " & _quote & _FileLoc & _FileName + "_sk.stl" & _quote
 
-            Dim cStr5 As String = "-mwsim" & " " & _FileLoc & _FileName + ".cl"
+            Dim cStr5 As String = "-mwsim" & " " & _quote & _FileLoc & _FileName + ".cl" & _quote
 
             Dim cStr6 As String
             ' The tolerance is in the drawing's units. 0.05 mm is about 0.002 in, so the metric
@@ -234,8 +234,8 @@ Partial Public Class elvaRio
             Dim cStr12 As String = "-verifiergui  " & CutSimDir & "\Release\mwVerifierGui.dll"
             Dim cStr13 As String = "-verifiergui_resource_file  " & CutSimDir & "\Release\mwVerifierGUI_res.dll"
 
-            ' Arguments are joined with single spaces and no quotes, so FileLoc, FileName and
-            ' CutSimDir must contain no spaces or the simulator receives split tokens.
+            ' Arguments are joined with single spaces. The job's paths are quoted; CutSimDir is
+            ' not, so it must contain no spaces or the simulator receives split tokens.
             Dim cStrs As String = cStr1 & " " &
                               cStr2 & " " &
                               cStr3 & " " &
@@ -257,6 +257,7 @@ Partial Public Class elvaRio
 
             ' The command does not wait for the simulator or check its exit code.
             Dim CutSim As Process = Process.Start(startInfo2)
+            CutSim?.Dispose()
 
         End If
 

@@ -49,8 +49,8 @@ Public Class PostJobTests
                       "MW_RELMOVE FEED X4.00000000 Y2.00000000 Z1.25000000 F100 BLK04"},
                      cl.Where(Function(l) l.StartsWith("MW_RELMOVE")).ToArray())
         Dim bat = File.ReadAllLines(p.Dir & "part.bat")
-        Assert.Contains("set SIMFILE=-mwsim  .\part.cl", bat)
-        Assert.Contains("set INIMACH= -initial_machine Router", bat)
+        Assert.Contains("set SIMFILE=-mwsim  "".\part.cl""", bat)
+        Assert.Contains("set INIMACH= -initial_machine ""Router""", bat)
     End Sub
 
     <Fact>
