@@ -380,44 +380,13 @@ Partial Public Class elvaRio
 
         'Program Variables
         Dim trans As Transaction
-        Dim objextent As Extents3d
-        Dim ptMin, ptMax As Point3d
-        Dim directionVector As Vector3d
         Dim displacementMatrix As Matrix3d
-        Dim Xaxis, Yaxis, Zaxis As Double
 
         DB = HostApplicationServices.WorkingDatabase
         trans = DB.TransactionManager.StartTransaction
         sol = trans.GetObject(sol.Id, OpenMode.ForWrite)
-        objextent = sol.MassProperties.Extents
-        ptMin = objextent.MinPoint
-        ptMax = objextent.MaxPoint
-        If ptMin.X < 0 Or ptMin.Y < 0 Or ptMin.Z < 0 Then
-            If ptMin.X < 0 Then
-                Xaxis = -ptMin.X
-            Else
-                Xaxis = 0
-            End If
-            If ptMin.Y < 0 Then
-                Yaxis = -ptMin.Y
-            Else
-                Yaxis = 0
-            End If
-            If ptMin.Z < 0 Then
-                Zaxis = -ptMin.Z
-            Else
-                Zaxis = 0
-            End If
-            directionVector = vec3D
-            displacementMatrix = Matrix3d.Displacement(directionVector)
-            sol.TransformBy(displacementMatrix)
-            objextent = sol.MassProperties.Extents
-            ptMin = objextent.MinPoint
-            ptMax = objextent.MaxPoint
-        Else
-            displacementMatrix = Matrix3d.Displacement(vec3D)
-            sol.TransformBy(displacementMatrix)
-        End If
+        displacementMatrix = Matrix3d.Displacement(vec3D)
+        sol.TransformBy(displacementMatrix)
 
         _FileLoc = _FileLoc.Replace("/", "\")
         sol.StlOut(_FileLoc & _FileName & "_wp.stl", False)
@@ -455,8 +424,6 @@ Partial Public Class elvaRio
                     SW.WriteLine(Line.TrimEnd)
                 Next
 
-                SW.Close()
-                SW.Dispose()
             End Using
 
         Catch ex As System.Exception

@@ -251,7 +251,6 @@ Partial Public Class elvaRio
             End If
 
             workTrans.Commit()
-            workTrans.Dispose()
         End Using
 
         GetAggregateDiameter = DIAMETER

@@ -77,16 +77,13 @@ Partial Public Class elvaRio
                             End Using
 
                         Catch ex As System.Exception
-                            ' The transaction is committed on every early exit so that it is always
-                            ' ended before the function returns.
+                            ' The transaction is committed on every early exit; the Using ends it.
                             activeTransaction.Commit()
-                            activeTransaction.Dispose()
                             BuildToolDefUsingSimBlk = False
                             Exit Function
                         End Try
                     Else
                         activeTransaction.Commit()
-                        activeTransaction.Dispose()
                         BuildToolDefUsingSimBlk = False
                         Exit Function
                     End If
@@ -121,7 +118,6 @@ Partial Public Class elvaRio
 
 
                 activeTransaction.Commit()
-                activeTransaction.Dispose()
             End Using
 
 

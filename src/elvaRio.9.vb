@@ -241,8 +241,6 @@ Partial Public Class elvaRio
 						strLine = row
 						objwriter.WriteLine(strLine)
 					Next
-					objwriter.Close()
-					objwriter.Dispose()
 				End Using
 			Catch ex As System.Exception
 				' Any failure while computing or writing shows this message and returns False. A
