@@ -1,4 +1,5 @@
 Imports Autodesk.AutoCAD.Geometry
+Imports LispDataType = Autodesk.AutoCAD.Runtime.LispDataType
 
 Partial Public Class elvaRio
 	''' <summary>
@@ -51,7 +52,7 @@ Partial Public Class elvaRio
 				typecode = cbtdat.TypeCode
 				' "Before" in the general error means the read of the record's first value failed.
 				strloc = "After"
-				If typecode = 5016 Then	'(
+				If typecode = LispDataType.ListBegin Then	'(
 					'----------------------------------------------------------------------
 					'----------------------------------------------------------------------
 					'ToolNumber
@@ -60,12 +61,12 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						' The tool number may be wrapped in its own "(", which is skipped.
-						If typecode = 5016 Then	'(
+						If typecode = LispDataType.ListBegin Then	'(
 							inx += 1
 							cbtdat = NetArgs.GetValue(inx)
 							typecode = cbtdat.TypeCode
 						End If
-						If typecode = 5005 Then	'STR - Tool Number
+						If typecode = LispDataType.Text Then	'STR - Tool Number
 							cbtdat = NetArgs.GetValue(inx)
 							ToolNumber = cbtdat.Value
 						End If
@@ -83,7 +84,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5001 Or typecode = 5003 Then	'NULL - OR real
+						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
 							cbtdat = NetArgs.GetValue(inx)
 							ToolDiameter = cbtdat.Value
 						End If
@@ -97,7 +98,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5001 Or typecode = 5003 Then	'NULL - OR real
+						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
 							cbtdat = NetArgs.GetValue(inx)
 							' A negative angle is taken as its size, and anything over 180 counts
 							' as no angle. For example, -118 gives 118 and 200 gives 0.
@@ -120,7 +121,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5001 Or typecode = 5003 Then	'NULL - OR real
+						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
 							cbtdat = NetArgs.GetValue(inx)
 							ToolCornerRadius = cbtdat.Value
 						End If
@@ -133,7 +134,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5001 Or typecode = 5003 Then	'NULL
+						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL
 							cbtdat = NetArgs.GetValue(inx)
 							ToolLength = cbtdat.Value
 						End If
@@ -147,7 +148,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5005 Then	'STR
+						If typecode = LispDataType.Text Then	'STR
 							cbtdat = NetArgs.GetValue(inx)
 							ToolName = cbtdat.Value
 						End If
@@ -161,7 +162,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5003 Then
+						If typecode = LispDataType.Int16 Then
 							cbtdat = NetArgs.GetValue(inx)
 							ToolRadiusComp = cbtdat.Value
 						End If
@@ -174,7 +175,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5005 Then	'STR
+						If typecode = LispDataType.Text Then	'STR
 							cbtdat = NetArgs.GetValue(inx)
 							ToolSimBlockName = cbtdat.Value
 						End If
@@ -188,7 +189,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5019 Then '(null)
+						If typecode = LispDataType.Nil Then '(null)
 							'this block is an angular tool refrence
 							ZALRELIOToolType = 0 '21 = Angular
 							ZALRELIOToolTaperAngle = 0 ' Included angle
@@ -200,11 +201,11 @@ Partial Public Class elvaRio
 							' before the aggregate field.
 							inx += 1
 						Else
-							If typecode = 5003 Then	'(
+							If typecode = LispDataType.Int16 Then	'(
 								'this block is a system (PS_RP, PS_RP1, or aggregate helical drill typecode 5003)
 								cbtdat = NetArgs.GetValue(inx)
 								ZALRELIOToolType = cbtdat.Value
-							ElseIf typecode = 5005 Then
+							ElseIf typecode = LispDataType.Text Then
 								cbtdat = NetArgs.GetValue(inx)
 								' An empty string marks a cylindrical tool. Any other string is
 								' converted implicitly to the Integer tool type, and non-numeric
@@ -221,12 +222,12 @@ Partial Public Class elvaRio
 							inx += 1
 							cbtdat = NetArgs.GetValue(inx)
 							typecode = cbtdat.TypeCode
-							If typecode = 5001 Or typecode = 5003 Then	'REAL
+							If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'REAL
 								cbtdat = NetArgs.GetValue(inx)
 								ZALRELIOToolTaperAngle = Math.Abs(cbtdat.Value)
 								' The taper is limited to 0–90, so 120 becomes 0.
 								If ZALRELIOToolTaperAngle > 90 Then ZALRELIOToolTaperAngle = 0
-							ElseIf typecode = 5005 Then	'STR
+							ElseIf typecode = LispDataType.Text Then	'STR
 								cbtdat = NetArgs.GetValue(inx)
 								Dim tmp As String = cbtdat.Value
 								If Not IsNothing(tmp) AndAlso Not tmp = "" Then
@@ -554,11 +555,11 @@ Partial Public Class elvaRio
 						typecode = cbtdat.TypeCode
 						' A nil here means no aggregate tools, and the following value is skipped
 						' too.
-						If typecode = 5019 Then '(null)
+						If typecode = LispDataType.Nil Then '(null)
 							'this block is an angular tool refrence
 							ToolAggregateToolNumbers = Nothing
 							inx += 2
-						ElseIf typecode = 5016 Then '(
+						ElseIf typecode = LispDataType.ListBegin Then '(
 							inx += 1
 							cbtdat = NetArgs.GetValue(inx)
 							typecode = cbtdat.TypeCode
@@ -566,8 +567,8 @@ Partial Public Class elvaRio
 							' Collects only string entries up to the ")". If there is no ")",
 							' reading runs past the array end and is reported by the handler
 							' below.
-							While typecode <> 5017		'  ')'###
-								If typecode = 5005 Then		'STRING 
+							While typecode <> LispDataType.ListEnd		'  ')'###
+								If typecode = LispDataType.Text Then		'STRING 
 									cbtdat = NetArgs.GetValue(inx)
 									abtoolnum = cbtdat.Value
 									ToolAggregateToolNumbers.Add(abtoolnum)
@@ -595,7 +596,7 @@ Partial Public Class elvaRio
 					If inx < NetArgs.Length Then
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5009 Then	'Point3d
+						If typecode = LispDataType.Point3d Then	'Point3d
 							cbtdat = NetArgs.GetValue(inx)
 							normal = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If
@@ -605,7 +606,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5009 Then	'Point3d
+						If typecode = LispDataType.Point3d Then	'Point3d
 							cbtdat = NetArgs.GetValue(inx)
 							strpt = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If
@@ -615,7 +616,7 @@ Partial Public Class elvaRio
 						inx += 1
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
-						If typecode = 5009 Then	'Point3d
+						If typecode = LispDataType.Point3d Then	'Point3d
 							cbtdat = NetArgs.GetValue(inx)
 							endpt = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If

@@ -545,14 +545,14 @@ Partial Public Class elvaRio
         TV = NetArgs.GetValue(inx)
         NCType = TV.TypeCode
 
-        If NCType = 5016 Then
+        If NCType = LispDataType.ListBegin Then
             'start of NC Code
-            While NCType <> 5017 'end of NC code
+            While NCType <> LispDataType.ListEnd 'end of NC code
                 inx = inx + 1
                 TV = NetArgs.GetValue(inx)
                 NCType = TV.TypeCode
 
-                If NCType = 5005 Then
+                If NCType = LispDataType.Text Then
                     'NC code Starts Here
                     TV = NetArgs.GetValue(inx)
                     NCLine = TV.Value
@@ -595,19 +595,19 @@ Partial Public Class elvaRio
         Try
 
             TV = NetArgs.GetValue(inx)
-            If TV.TypeCode = 5016 Then 'Start of Recbyte
+            If TV.TypeCode = LispDataType.ListBegin Then 'Start of Recbyte
                 ' The label text is expected three entries after the list-begin; it stays Nothing
                 ' if that entry is not text.
                 inx = inx + 3
                 TV = NetArgs.GetValue(inx)
-                If TV.TypeCode = 5005 Then
+                If TV.TypeCode = LispDataType.Text Then
                     TV = NetArgs.GetValue(inx)
                     labelstr = TV.Value
                 End If
 
                 inx = inx + 1 'Obj Type
                 TV = NetArgs.GetValue(inx)
-                If TV.TypeCode = 5003 Then
+                If TV.TypeCode = LispDataType.Int16 Then
                     code = TV.Value 'load Layer Code to many objs share same layer
                     Select Case code
                         Case 3 'Point

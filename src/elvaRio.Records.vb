@@ -1,4 +1,5 @@
 Imports Autodesk.AutoCAD.DatabaseServices
+Imports LispDataType = Autodesk.AutoCAD.Runtime.LispDataType
 Imports Autodesk.AutoCAD.Geometry
 
 Partial Public Class elvaRio
@@ -20,7 +21,7 @@ Partial Public Class elvaRio
         Dim codeType As Short = netArg.TypeCode
         Dim xdataVal As String
         ' Entries other than 1000 strings inside the group are skipped.
-        While (codeType <> 5017)
+        While (codeType <> LispDataType.ListEnd)
             If (codeType = 1000) Then
                 netArg = NetArgs.GetValue(inx)
                 xdataVal = netArg.Value
@@ -54,12 +55,12 @@ Partial Public Class elvaRio
 
             inx = inx + 2
             Dim netArg As Autodesk.AutoCAD.DatabaseServices.TypedValue = NetArgs.GetValue(inx)
-            If netArg.TypeCode = 5009 Then
+            If netArg.TypeCode = LispDataType.Point3d Then
                 netArg = NetArgs.GetValue(inx)
                 pt = netArg.Value
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
-                If (netArg.TypeCode <> 5019) Then
+                If (netArg.TypeCode <> LispDataType.Nil) Then
                     ' Without a 5019 marker the xdata app name sits 9 entries on. Example from
                     ' record start r: the point is at r+2, the app name at r+12, the layer at r+13
                     ' when no matching xdata follows, and inx returns at r+16. With 5019 at r+3,
@@ -81,7 +82,7 @@ Partial Public Class elvaRio
                 End If
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
-                If netArg.TypeCode = 5005 Then
+                If netArg.TypeCode = LispDataType.Text Then
                     netArg = NetArgs.GetValue(inx)
                     layer = netArg.Value
                 End If
@@ -126,11 +127,11 @@ Partial Public Class elvaRio
 
             ' The first group's contents are not used; only its closing 5017 matters for
             ' positioning.
-            If codeType = 5016 Then
+            If codeType = LispDataType.ListBegin Then
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                While codeType <> 5017
+                While codeType <> LispDataType.ListEnd
                     inx = inx + 1
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
@@ -141,18 +142,18 @@ Partial Public Class elvaRio
             netArg = NetArgs.GetValue(inx)
             codeType = netArg.TypeCode
 
-            If codeType = 5016 Then
+            If codeType = LispDataType.ListBegin Then
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                If codeType = 5009 Then
+                If codeType = LispDataType.Point3d Then
                     netArg = NetArgs.GetValue(inx)
                     pt = netArg.Value
                 End If
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                If codeType = 5005 Then
+                If codeType = LispDataType.Text Then
                     netArg = NetArgs.GetValue(inx)
                     text = netArg.Value
                 End If
@@ -163,7 +164,7 @@ Partial Public Class elvaRio
             netArg = NetArgs.GetValue(inx)
             codeType = netArg.TypeCode
 
-            If (codeType <> 5019) Then
+            If (codeType <> LispDataType.Nil) Then
                 inx = inx + 9
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
@@ -182,7 +183,7 @@ Partial Public Class elvaRio
             netArg = NetArgs.GetValue(inx)
             codeType = netArg.TypeCode
 
-            If codeType = 5005 Then
+            If codeType = LispDataType.Text Then
                 netArg = NetArgs.GetValue(inx)
                 layer = netArg.Value
             End If
@@ -232,11 +233,11 @@ Partial Public Class elvaRio
             Dim netArg As Autodesk.AutoCAD.DatabaseServices.TypedValue = NetArgs.GetValue(inx)
             Dim codeType As Short = netArg.TypeCode
 
-            If codeType = 5016 Then
+            If codeType = LispDataType.ListBegin Then
                 inx += 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                While codeType <> 5017
+                While codeType <> LispDataType.ListEnd
                     inx = inx + 1
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
@@ -247,20 +248,20 @@ Partial Public Class elvaRio
             codeType = netArg.TypeCode
             ' Segments, xdata and layer are read only when this second group is present; otherwise
             ' the result has no segments.
-            If codeType = 5016 Then
+            If codeType = LispDataType.ListBegin Then
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
 
                 ' Each vertex opens its own 5016 group. The line and arc readers must leave inx on
                 ' the next vertex's 5016 or on the closing 5017, or this loop ends early.
-                While codeType = 5016
+                While codeType = LispDataType.ListBegin
                     inx = inx + 2
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode  'should be VertexType, changed in Loft from 11 to 3 22oct2024
                     ' Vertex type 0 is a line and 1 an arc; the arc reader also gets the segments
                     ' read so far.
-                    If codeType = 5003 Then
+                    If codeType = LispDataType.Int16 Then
                         netArg = NetArgs.GetValue(inx)
                         Select Case CInt(netArg.Value)
                             Case 0
@@ -275,8 +276,8 @@ Partial Public Class elvaRio
                                 Do While depth > 0
                                     inx = inx + 1
                                     codeType = CType(NetArgs.GetValue(inx), TypedValue).TypeCode
-                                    If codeType = 5016 Then depth += 1
-                                    If codeType = 5017 Then depth -= 1
+                                    If codeType = LispDataType.ListBegin Then depth += 1
+                                    If codeType = LispDataType.ListEnd Then depth -= 1
                                 Loop
                                 inx = inx + 1
                                 segment = Nothing
@@ -291,7 +292,7 @@ Partial Public Class elvaRio
                     If segment IsNot Nothing Then segments.Add(segment)
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
-                    If codeType = 5017 Then
+                    If codeType = LispDataType.ListEnd Then
                         inx = inx + 1
                         Exit While
                     End If
@@ -299,7 +300,7 @@ Partial Public Class elvaRio
 
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                If codeType <> 5019 Then
+                If codeType <> LispDataType.Nil Then
                     inx = inx + plVertexLoc         ' changed from 5 to 9 (bRemoveUnwanted) 03apr2013
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
@@ -319,7 +320,7 @@ Partial Public Class elvaRio
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
 
-                If codeType = 5005 Then
+                If codeType = LispDataType.Text Then
                     netArg = NetArgs.GetValue(inx)
                     layer = netArg.Value
                 End If

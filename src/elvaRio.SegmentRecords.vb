@@ -26,10 +26,10 @@ Partial Public Class elvaRio
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             Select Case tv.TypeCode
                 ' A 5016 opens a group and a 5017 closes it. This first group is skipped whole.
-                Case 5016  'beginning of new geometry object'
+                Case LispDataType.ListBegin  'beginning of new geometry object'
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    Do While tv.TypeCode <> 5017
+                    Do While tv.TypeCode <> LispDataType.ListEnd
                         inx += 1
                         tv = CType(NetArgs.GetValue(inx), TypedValue)
                     Loop
@@ -43,18 +43,18 @@ Partial Public Class elvaRio
             Dim len As Double
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             Select Case tv.TypeCode
-                Case 5016
+                Case LispDataType.ListBegin
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
                     ' The fields sit at fixed positions. If a code does not match, the value keeps
                     ' its default (a zero point or 0) but inx still advances.
-                    If tv.TypeCode = 5009 Then
+                    If tv.TypeCode = LispDataType.Point3d Then
                         strpt = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5009 Then
+                    If tv.TypeCode = LispDataType.Point3d Then
 
                         endpt = CType(NetArgs.GetValue(inx), TypedValue).Value
 
@@ -62,24 +62,24 @@ Partial Public Class elvaRio
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         dx = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         dy = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         dz = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         len = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     ' Steps past the group's closing entry and one more entry.
@@ -88,7 +88,7 @@ Partial Public Class elvaRio
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             ' A 5019 marks a record with no xdata. Otherwise the 1001 application name is expected
             ' 9 entries further on.
-            If tv.TypeCode <> 5019 Then
+            If tv.TypeCode <> LispDataType.Nil Then
                 'assume xdata here
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)
@@ -108,7 +108,7 @@ Partial Public Class elvaRio
 
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             ' The closing 5017 is optional here and consumed only if present.
-            If tv.TypeCode = 5017 Then
+            If tv.TypeCode = LispDataType.ListEnd Then
                 inx += 1
             End If
 
@@ -207,10 +207,10 @@ Partial Public Class elvaRio
             Dim tv As TypedValue
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             Select Case tv.TypeCode
-                Case 5016  'beginning of new geometry object'
+                Case LispDataType.ListBegin  'beginning of new geometry object'
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    Do While tv.TypeCode <> 5017
+                    Do While tv.TypeCode <> LispDataType.ListEnd
                         inx += 1
                         tv = CType(NetArgs.GetValue(inx), TypedValue)
                     Loop
@@ -227,54 +227,54 @@ Partial Public Class elvaRio
 
             tv = CType(NetArgs.GetValue(inx), TypedValue)
             Select Case tv.TypeCode
-                Case 5016
+                Case LispDataType.ListBegin
                     inx += 1
 
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5009 Then
+                    If tv.TypeCode = LispDataType.Point3d Then
                         strpt = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
-                    If tv.TypeCode = 5009 Then
+                    If tv.TypeCode = LispDataType.Point3d Then
                         endpt = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
-                    If tv.TypeCode = 5009 Then
+                    If tv.TypeCode = LispDataType.Point3d Then
                         cpt = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         radius = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         bulge = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         swp = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = 5001 Or tv.TypeCode = 5003 Then
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
                         len = CType(NetArgs.GetValue(inx), TypedValue).Value
                     End If
 
                     inx += 2
             End Select
             tv = CType(NetArgs.GetValue(inx), TypedValue)
-            If tv.TypeCode <> 5019 Then
+            If tv.TypeCode <> LispDataType.Nil Then
                 'assume xdata here'
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)

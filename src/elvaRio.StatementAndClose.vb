@@ -24,7 +24,7 @@ Partial Public Class elvaRio
         Dim NCCode As Collection = Nothing
         Dim value As Object = Nothing
 
-        result = New ResultBuffer(New TypedValue() {New TypedValue(5021)})
+        result = New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.T_atom)})
 
         ' Collect all the CL data statements in order
         Try
@@ -33,11 +33,11 @@ Partial Public Class elvaRio
             ' A leading list-begin (5016) means an NC code list comes first, so the CL data is
             ' read starting at index 0 after it. Otherwise the CL data starts at index 1.
             Select Case var.TypeCode
-                Case 5016
+                Case LispDataType.ListBegin
                     blknumber = 0
                     NCCode = GetNCCode(args, blknumber)
                     value = GetCLData(args, blknumber, lineCode)
-                Case 5021
+                Case LispDataType.T_atom
                     blknumber = 1
                     NCCode = Nothing
                     value = GetCLData(args, blknumber, lineCode)
@@ -46,7 +46,7 @@ Partial Public Class elvaRio
             End Select
         Catch ex As System.Exception
             MsgBox("Cutsim Error:  Cannot read CL data.", MsgBoxStyle.Critical)
-            result = New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            result = New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End Try
 
         ' A failed read leaves value as Nothing, so nothing is stored and nil is returned.
@@ -58,7 +58,7 @@ Partial Public Class elvaRio
             _ZalrelioCLDataCol.Add(zalrelioCLDataLine)
         Else
             MsgBox("Cutsim Error:  Cannot read CL data.", MsgBoxStyle.Critical)
-            Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            Return New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End If
 
         Return result
@@ -73,26 +73,26 @@ Partial Public Class elvaRio
     Public Function elvaRio_Close(ByVal LispArgs As ResultBuffer) As ResultBuffer
 
         'Program Variables
-        Dim result As ResultBuffer = New ResultBuffer(New TypedValue() {New TypedValue(5021)})
+        Dim result As ResultBuffer = New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.T_atom)})
 
         Build_MW_CLData()
         ' Build_MW_CLData sets the collection to Nothing when it fails, so both the Nothing check
         ' and the empty check are needed.
         If IsNothing(_MWCLDataCol) Then
             MsgBox("elvaRio_Close - Error no simulation information developed.", MsgBoxStyle.Information)
-            Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            Return New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End If
         If _MWCLDataCol.Count <= 0 Then
             MsgBox("elvaRio_Close - Error no simulation information developed.", MsgBoxStyle.Information)
-            Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            Return New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End If
         If Not Create_MW_CLData() Then
             MsgBox("elvaRio_Close - Error no simulation information developed.", MsgBoxStyle.Information)
-            Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            Return New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End If
         If Not CreateStock_STL() Then
             MsgBox("elvaRio_Close - Error no simulation information developed.", MsgBoxStyle.Information)
-            Return New ResultBuffer(New TypedValue() {New TypedValue(5019)})
+            Return New ResultBuffer(New TypedValue() {New TypedValue(LispDataType.Nil)})
         End If
 
         Create_MW_BAT()

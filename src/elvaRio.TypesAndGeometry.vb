@@ -214,12 +214,12 @@ Partial Public Class elvaRio
             TC = TypedVal.TypeCode
             ' Each pass handles one vertex, and the loop ends at the first item whose code is not
             ' 5016.
-            While TC = 5016 'loop as long as there are vertxes
+            While TC = LispDataType.ListBegin 'loop as long as there are vertxes
                 inx += 1
                 tmpTypedVal = NetArgs.GetValue(inx)
                 TypedVal = tmpTypedVal
                 TC = TypedVal.TypeCode
-                If TC = 5009 Then 'vertex
+                If TC = LispDataType.Point3d Then 'vertex
                     tmpTypedVal = NetArgs.GetValue(inx)
                     TypedVal = tmpTypedVal
                     Dim tmpPT = TypedVal.Value
@@ -230,7 +230,7 @@ Partial Public Class elvaRio
                     TC = TypedVal.TypeCode
                     ' If the item after the point is not 5019, nine items are skipped to reach the
                     ' 1001 application name. Only extended data under NCPOLARIS_POST is collected.
-                    If TC <> 5019 Then
+                    If TC <> LispDataType.Nil Then
                         XData = Nothing
                         inx += 9 'skip the vertex data
                         tmpTypedVal = NetArgs.GetValue(inx)
@@ -304,7 +304,7 @@ Partial Public Class elvaRio
             tmpTypedVal = NetArgs.GetValue(inx)
             TypedVal = tmpTypedVal
             TC = TypedVal.TypeCode
-            If TC <> 5019 Then
+            If TC <> LispDataType.Nil Then
                 inx += 9 'skip the vertex data
                 tmpTypedVal = NetArgs.GetValue(inx)
                 TypedVal = tmpTypedVal
@@ -324,7 +324,7 @@ Partial Public Class elvaRio
             tmpTypedVal = NetArgs.GetValue(inx)
             TypedVal = tmpTypedVal
             TC = TypedVal.TypeCode
-            If TC = 5005 Then 'layer
+            If TC = LispDataType.Text Then 'layer
                 tmpTypedVal = NetArgs.GetValue(inx)
                 TypedVal = tmpTypedVal
                 NC_Layer = CStr(TypedVal.Value)

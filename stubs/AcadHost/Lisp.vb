@@ -4,6 +4,7 @@ Imports System.Globalization
 Imports System.Text
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
+Imports Autodesk.AutoCAD.Runtime
 
 Public Module Lisp
 

@@ -23,18 +23,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         [Default] = 0
     End Enum
 
-    Public Enum LispDataType
-        [Double] = 5001
-        Int16 = 5003
-        Text = 5005
-        Point3d = 5009
-        Int32 = 5010
-        ListBegin = 5016
-        ListEnd = 5017
-        Nil = 5019
-        T_atom = 5021
-    End Enum
-
     Public Structure TypedValue
         Public ReadOnly Property TypeCode As Short
         Public ReadOnly Property Value As Object

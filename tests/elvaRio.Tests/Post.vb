@@ -4,6 +4,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.Runtime
 Imports CoreApp = Autodesk.AutoCAD.ApplicationServices.Core.Application
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
