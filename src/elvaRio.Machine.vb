@@ -271,11 +271,11 @@ Partial Public Class elvaRio
         'first get selection set from model space
         Dim FilterList(3) As TypedValue
         ' Group code -4 marks the conditional operators that wrap the two tests.
-        FilterList(0) = New TypedValue(-4, "<AND")
+        FilterList(0) = New TypedValue(DxfCode.Operator, "<AND")
         FilterList(1) = New TypedValue(DxfCode.Start, "CIRCLE")
         ' The wildcard matches every layer whose name begins with TOOL_.
         FilterList(2) = New TypedValue(DxfCode.LayerName, "TOOL_*")
-        FilterList(3) = New TypedValue(-4, "AND>")
+        FilterList(3) = New TypedValue(DxfCode.Operator, "AND>")
         Dim oFilter As New SelectionFilter(FilterList)
         Dim sResult As PromptSelectionResult
         sResult = ED.SelectAll(oFilter)

@@ -22,7 +22,7 @@ Partial Public Class elvaRio
         Dim xdataVal As String
         ' Entries other than 1000 strings inside the group are skipped.
         While (codeType <> LispDataType.ListEnd)
-            If (codeType = 1000) Then
+            If (codeType = DxfCode.ExtendedDataAsciiString) Then
                 netArg = NetArgs.GetValue(inx)
                 xdataVal = netArg.Value
                 CLData.Add(xdataVal)
@@ -69,7 +69,7 @@ Partial Public Class elvaRio
                     netArg = NetArgs.GetValue(inx)
                     ' Only xdata under the app name NCPOLARIS_POST is read, compared in upper
                     ' case. Any other app leaves xdata as Nothing.
-                    If (netArg.TypeCode = 1001) Then
+                    If (netArg.TypeCode = DxfCode.ExtendedDataRegAppName) Then
                         netArg = NetArgs.GetValue(inx)
                         'here check to see if post can process xdata
                         If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then
@@ -168,7 +168,7 @@ Partial Public Class elvaRio
                 inx = inx + 9
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
-                If codeType = 1001 Then
+                If codeType = DxfCode.ExtendedDataRegAppName Then
                     netArg = NetArgs.GetValue(inx)
                     'here check to see if post can process xdata
                     If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then
@@ -305,7 +305,7 @@ Partial Public Class elvaRio
                     netArg = NetArgs.GetValue(inx)
                     codeType = netArg.TypeCode
 
-                    If codeType = 1001 Then
+                    If codeType = DxfCode.ExtendedDataRegAppName Then
                         netArg = NetArgs.GetValue(inx)
                         'here check to see if post can process xdata
                         If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then

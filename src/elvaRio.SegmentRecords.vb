@@ -92,7 +92,7 @@ Partial Public Class elvaRio
                 'assume xdata here
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)
-                If tv.TypeCode = 1001 Then
+                If tv.TypeCode = DxfCode.ExtendedDataRegAppName Then
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     ' Only xdata registered as NCPOLARIS_POST is kept. The name is compared
                     ' case-insensitively.
@@ -278,7 +278,7 @@ Partial Public Class elvaRio
                 'assume xdata here'
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)
-                If tv.TypeCode = 1001 Then
+                If tv.TypeCode = DxfCode.ExtendedDataRegAppName Then
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If CStr(tv.Value).ToUpper = "NCPOLARIS_POST" Then
                         'get existing xdata for this entity'

@@ -110,7 +110,7 @@ Partial Public Class elvaRio
         Dim workStock As Solid3d = Nothing
         Dim workWorkPiece As Solid3d = Nothing
         Dim Filter(0) As TypedValue
-        Filter(0) = New TypedValue(0, "3DSOLID")
+        Filter(0) = New TypedValue(DxfCode.Start, "3DSOLID")
         Dim SelectionFilter As SelectionFilter = New SelectionFilter(Filter)
         Dim objId As ObjectId
         Dim objectStock As Entity = Nothing

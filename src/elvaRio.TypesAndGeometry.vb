@@ -236,7 +236,7 @@ Partial Public Class elvaRio
                         tmpTypedVal = NetArgs.GetValue(inx)
                         TypedVal = tmpTypedVal
                         TC = TypedVal.TypeCode
-                        If TC = 1001 Then  'Application Extension Data
+                        If TC = DxfCode.ExtendedDataRegAppName Then  'Application Extension Data
                             tmpTypedVal = NetArgs.GetValue(inx)
                             TypedVal = tmpTypedVal
                             If CStr(TypedVal.Value).ToUpper = "NCPOLARIS_POST" Then
@@ -309,7 +309,7 @@ Partial Public Class elvaRio
                 tmpTypedVal = NetArgs.GetValue(inx)
                 TypedVal = tmpTypedVal
                 TC = TypedVal.TypeCode
-                If TC = 1001 Then  'Application Extension Data
+                If TC = DxfCode.ExtendedDataRegAppName Then  'Application Extension Data
                     tmpTypedVal = NetArgs.GetValue(inx)
                     TypedVal = tmpTypedVal
                     If CStr(TypedVal.Value).ToUpper = "NCPOLARIS_POST" Then

@@ -15,8 +15,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum DxfCode
+        [Operator] = -4
         Start = 0
         LayerName = 8
+        ExtendedDataAsciiString = 1000
+        ExtendedDataRegAppName = 1001
     End Enum
 
     Public Enum FindFileHint
