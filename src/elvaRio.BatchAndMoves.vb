@@ -396,10 +396,10 @@ Partial Public Class elvaRio
                 Else
 
                     sdir = ""
-                    ' 57.29577951308232 is 180/pi, converting the sweep to degrees. Sweeps of
+                    ' 180/pi converts the sweep to degrees. Sweeps of
                     ' 180.001° or more get a negative R, and the 0.001 margin keeps an exact half
                     ' circle positive.
-                    If Math.Abs(CLA.sweep * 57.29577951308232) >= 180.001 Then sdir = "-"
+                    If Math.Abs(CLA.sweep * (180 / Math.PI)) >= 180.001 Then sdir = "-"
                     movestr.Append("R" & sdir & CLA.radius.ToString(_DecsStr) & " ")
                     ' A negative bulge means clockwise.
                     If CLA.bulge < 0 Then movestr.Append("CW ")
@@ -461,7 +461,7 @@ Partial Public Class elvaRio
                     movestr = movestr.Replace("MW_RELARCMOVE", "MW_RELMOVE")
                 Else
                     sdir = ""
-                    If Math.Abs(CLA.sweep * 57.29577951308232) >= 180.001 Then sdir = "-"
+                    If Math.Abs(CLA.sweep * (180 / Math.PI)) >= 180.001 Then sdir = "-"
                     movestr.Append("R" & sdir & CLA.radius.ToString(_DecsStr) & " ")
                     If CLA.bulge < 0 Then movestr.Append("CW ")
                 End If

@@ -195,9 +195,9 @@ Partial Public Class elvaRio
                                 ' A is the angle between the vector and that projection. Both are
                                 ' converted to degrees and rounded to 2 places, so (0,1,0) gives C
                                 ' 90 and A 0 before the shift.
-                                _Caxis = FormatNumber(57.29577951308232 * (ZVector.GetAngleTo(vv, New Vector3d(0, 0, 1))), 2, TriState.False, TriState.False, TriState.False)
+                                _Caxis = FormatNumber((180 / Math.PI) * (ZVector.GetAngleTo(vv, New Vector3d(0, 0, 1))), 2, TriState.False, TriState.False, TriState.False)
 
-                                _Aaxis = FormatNumber(57.29577951308232 * (v.GetAngleTo(vv, New Vector3d(0, 0, 1))), 2, TriState.False, TriState.False, TriState.False)
+                                _Aaxis = FormatNumber((180 / Math.PI) * (v.GetAngleTo(vv, New Vector3d(0, 0, 1))), 2, TriState.False, TriState.False, TriState.False)
                                 ' A rounded full turn is folded to 0 so that the shift below gives
                                 ' -90 rather than 270.
                                 If _Caxis = 360 Then
@@ -406,12 +406,12 @@ Partial Public Class elvaRio
                     ' Flute length is the radius divided by the tangent of the taper (degrees to
                     ' radians), so diameter 1 at 45 degrees gives 0.5. A taper of 0 gives an
                     ' infinite length.
-                    ToolFluteLength = (ToolDiameter / 2 / Math.Tan(ToolTaperAngle * 0.017453292519943295))
+                    ToolFluteLength = (ToolDiameter / 2 / Math.Tan(ToolTaperAngle * (Math.PI / 180)))
 
                     ' Arbor and holder take the cone diameter at the top of the arbor: (0.5 +
                     ' 0.125 + 0.25) × tan 45 × 2 = 1.75.
-                    ToolArborDiameter = ((ToolFluteLength + ToolShoulderLength + ToolArborLength) * Math.Tan(ToolTaperAngle * 0.017453292519943295)) * 2
-                    ToolHolderDiameter = ((ToolFluteLength + ToolShoulderLength + ToolArborLength) * Math.Tan(ToolTaperAngle * 0.017453292519943295)) * 2
+                    ToolArborDiameter = ((ToolFluteLength + ToolShoulderLength + ToolArborLength) * Math.Tan(ToolTaperAngle * (Math.PI / 180))) * 2
+                    ToolHolderDiameter = ((ToolFluteLength + ToolShoulderLength + ToolArborLength) * Math.Tan(ToolTaperAngle * (Math.PI / 180))) * 2
                     ' The holder takes whatever length is left; 4 - 0.5 - 0.125 - 0.25 = 3.125.
                     ToolHolderLength = ToolLength - ToolFluteLength - ToolShoulderLength - ToolArborLength
 
