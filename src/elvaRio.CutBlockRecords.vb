@@ -67,7 +67,6 @@ Partial Public Class elvaRio
 							typecode = cbtdat.TypeCode
 						End If
 						If typecode = LispDataType.Text Then	'STR - Tool Number
-							cbtdat = NetArgs.GetValue(inx)
 							ToolNumber = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -85,7 +84,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
-							cbtdat = NetArgs.GetValue(inx)
 							ToolDiameter = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -99,7 +97,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
-							cbtdat = NetArgs.GetValue(inx)
 							' A negative angle is taken as its size, and anything over 180 counts
 							' as no angle. For example, -118 gives 118 and 200 gives 0.
 							ToolTipAngle = Math.Abs(cbtdat.Value)
@@ -122,7 +119,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL - OR real
-							cbtdat = NetArgs.GetValue(inx)
 							ToolCornerRadius = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -135,7 +131,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'NULL
-							cbtdat = NetArgs.GetValue(inx)
 							ToolLength = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -149,7 +144,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Text Then	'STR
-							cbtdat = NetArgs.GetValue(inx)
 							ToolName = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -163,7 +157,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Int16 Then
-							cbtdat = NetArgs.GetValue(inx)
 							ToolRadiusComp = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -176,7 +169,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Text Then	'STR
-							cbtdat = NetArgs.GetValue(inx)
 							ToolSimBlockName = cbtdat.Value
 						End If
 					Catch ex As Exception
@@ -203,10 +195,8 @@ Partial Public Class elvaRio
 						Else
 							If typecode = LispDataType.Int16 Then	'(
 								'this block is a system (PS_RP, PS_RP1, or aggregate helical drill typecode 5003)
-								cbtdat = NetArgs.GetValue(inx)
 								ZALRELIOToolType = cbtdat.Value
 							ElseIf typecode = LispDataType.Text Then
-								cbtdat = NetArgs.GetValue(inx)
 								' An empty string marks a cylindrical tool. Any other string is
 								' converted implicitly to the Integer tool type, and non-numeric
 								' text throws to the ToolType handler, leaving the taper and
@@ -215,7 +205,7 @@ Partial Public Class elvaRio
 									'this block is a cylindrical tool (PS_CL, Plunge (mop) tool (typecode 5 T-24, PhantomTool [did not have a type in the crush zones definition typecode 5/1000/1002]))
 									ZALRELIOToolType = 21	' cylindrical type
 								Else
-									cbtdat = NetArgs.GetValue(inx) ' this block is a torroidal type tool (PS_RO typecode 1000)
+									' this block is a torroidal type tool (PS_RO typecode 1000)
 									ZALRELIOToolType = cbtdat.Value
 								End If
 							End If
@@ -223,12 +213,10 @@ Partial Public Class elvaRio
 							cbtdat = NetArgs.GetValue(inx)
 							typecode = cbtdat.TypeCode
 							If typecode = LispDataType.Double Or typecode = LispDataType.Int16 Then	'REAL
-								cbtdat = NetArgs.GetValue(inx)
 								ZALRELIOToolTaperAngle = Math.Abs(cbtdat.Value)
 								' The taper is limited to 0–90, so 120 becomes 0.
 								If ZALRELIOToolTaperAngle > 90 Then ZALRELIOToolTaperAngle = 0
 							ElseIf typecode = LispDataType.Text Then	'STR
-								cbtdat = NetArgs.GetValue(inx)
 								Dim tmp As String = cbtdat.Value
 								If Not IsNothing(tmp) AndAlso Not tmp = "" Then
 									Dim tmparr() As String
@@ -569,7 +557,6 @@ Partial Public Class elvaRio
 							' below.
 							While typecode <> LispDataType.ListEnd		'  ')'###
 								If typecode = LispDataType.Text Then		'STRING 
-									cbtdat = NetArgs.GetValue(inx)
 									abtoolnum = cbtdat.Value
 									ToolAggregateToolNumbers.Add(abtoolnum)
 								End If
@@ -597,7 +584,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Point3d Then	'Point3d
-							cbtdat = NetArgs.GetValue(inx)
 							normal = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If
 					End If
@@ -607,7 +593,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Point3d Then	'Point3d
-							cbtdat = NetArgs.GetValue(inx)
 							strpt = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If
 					End If
@@ -617,7 +602,6 @@ Partial Public Class elvaRio
 						cbtdat = NetArgs.GetValue(inx)
 						typecode = cbtdat.TypeCode
 						If typecode = LispDataType.Point3d Then	'Point3d
-							cbtdat = NetArgs.GetValue(inx)
 							endpt = CType(cbtdat.Value, Autodesk.AutoCAD.Geometry.Point3d)
 						End If
 					End If

@@ -554,7 +554,6 @@ Partial Public Class elvaRio
 
                 If NCType = LispDataType.Text Then
                     'NC code Starts Here
-                    TV = NetArgs.GetValue(inx)
                     NCLine = TV.Value
                     NCLine = ReplaceSpecialChars(NCLine)
                     NCCol.Add(NCLine)
@@ -601,7 +600,6 @@ Partial Public Class elvaRio
                 inx = inx + 3
                 TV = NetArgs.GetValue(inx)
                 If TV.TypeCode = LispDataType.Text Then
-                    TV = NetArgs.GetValue(inx)
                     labelstr = TV.Value
                 End If
 

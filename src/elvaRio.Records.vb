@@ -23,7 +23,6 @@ Partial Public Class elvaRio
         ' Entries other than 1000 strings inside the group are skipped.
         While (codeType <> LispDataType.ListEnd)
             If (codeType = DxfCode.ExtendedDataAsciiString) Then
-                netArg = NetArgs.GetValue(inx)
                 xdataVal = netArg.Value
                 CLData.Add(xdataVal)
             End If
@@ -56,7 +55,6 @@ Partial Public Class elvaRio
             inx = inx + 2
             Dim netArg As Autodesk.AutoCAD.DatabaseServices.TypedValue = NetArgs.GetValue(inx)
             If netArg.TypeCode = LispDataType.Point3d Then
-                netArg = NetArgs.GetValue(inx)
                 pt = netArg.Value
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
@@ -70,7 +68,6 @@ Partial Public Class elvaRio
                     ' Only xdata under the app name NCPOLARIS_POST is read, compared in upper
                     ' case. Any other app leaves xdata as Nothing.
                     If (netArg.TypeCode = DxfCode.ExtendedDataRegAppName) Then
-                        netArg = NetArgs.GetValue(inx)
                         'here check to see if post can process xdata
                         If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then
                             xdataVals = GetXdataFromCLData(NetArgs, inx)
@@ -83,7 +80,6 @@ Partial Public Class elvaRio
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 If netArg.TypeCode = LispDataType.Text Then
-                    netArg = NetArgs.GetValue(inx)
                     layer = netArg.Value
                 End If
                 inx = inx + 3
@@ -147,14 +143,12 @@ Partial Public Class elvaRio
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
                 If codeType = LispDataType.Point3d Then
-                    netArg = NetArgs.GetValue(inx)
                     pt = netArg.Value
                 End If
                 inx = inx + 1
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
                 If codeType = LispDataType.Text Then
-                    netArg = NetArgs.GetValue(inx)
                     text = netArg.Value
                 End If
 
@@ -169,7 +163,6 @@ Partial Public Class elvaRio
                 netArg = NetArgs.GetValue(inx)
                 codeType = netArg.TypeCode
                 If codeType = DxfCode.ExtendedDataRegAppName Then
-                    netArg = NetArgs.GetValue(inx)
                     'here check to see if post can process xdata
                     If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then
                         xdataVals = GetXdataFromCLData(NetArgs, inx)
@@ -184,7 +177,6 @@ Partial Public Class elvaRio
             codeType = netArg.TypeCode
 
             If codeType = LispDataType.Text Then
-                netArg = NetArgs.GetValue(inx)
                 layer = netArg.Value
             End If
             inx = inx + 3
@@ -262,7 +254,6 @@ Partial Public Class elvaRio
                     ' Vertex type 0 is a line and 1 an arc; the arc reader also gets the segments
                     ' read so far.
                     If codeType = LispDataType.Int16 Then
-                        netArg = NetArgs.GetValue(inx)
                         Select Case CInt(netArg.Value)
                             Case 0
                                 segment = CL_Line_to_CL(NetArgs, inx, layer)
@@ -306,7 +297,6 @@ Partial Public Class elvaRio
                     codeType = netArg.TypeCode
 
                     If codeType = DxfCode.ExtendedDataRegAppName Then
-                        netArg = NetArgs.GetValue(inx)
                         'here check to see if post can process xdata
                         If CType(netArg.Value, String).ToUpper = "NCPOLARIS_POST" Then
                             xdataVals = GetXdataFromCLData(NetArgs, inx)
@@ -321,7 +311,6 @@ Partial Public Class elvaRio
                 codeType = netArg.TypeCode
 
                 If codeType = LispDataType.Text Then
-                    netArg = NetArgs.GetValue(inx)
                     layer = netArg.Value
                 End If
                 inx = inx + 3

@@ -50,37 +50,37 @@ Partial Public Class elvaRio
                     ' The fields sit at fixed positions. If a code does not match, the value keeps
                     ' its default (a zero point or 0) but inx still advances.
                     If tv.TypeCode = LispDataType.Point3d Then
-                        strpt = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        strpt = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Point3d Then
 
-                        endpt = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        endpt = tv.Value
 
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        dx = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        dx = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        dy = CType(NetArgs.GetValue(inx), TypedValue).Value
-                    End If
-
-                    inx += 1
-                    tv = CType(NetArgs.GetValue(inx), TypedValue)
-                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        dz = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        dy = tv.Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        len = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        dz = tv.Value
+                    End If
+
+                    inx += 1
+                    tv = CType(NetArgs.GetValue(inx), TypedValue)
+                    If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
+                        len = tv.Value
                     End If
                     ' Steps past the group's closing entry and one more entry.
                     inx += 2
@@ -93,7 +93,6 @@ Partial Public Class elvaRio
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)
                 If tv.TypeCode = DxfCode.ExtendedDataRegAppName Then
-                    tv = CType(NetArgs.GetValue(inx), TypedValue)
                     ' Only xdata registered as NCPOLARIS_POST is kept. The name is compared
                     ' case-insensitively.
                     If CStr(tv.Value).ToUpper = "NCPOLARIS_POST" Then
@@ -232,43 +231,43 @@ Partial Public Class elvaRio
 
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Point3d Then
-                        strpt = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        strpt = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
                     If tv.TypeCode = LispDataType.Point3d Then
-                        endpt = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        endpt = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
                     If tv.TypeCode = LispDataType.Point3d Then
-                        cpt = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        cpt = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        radius = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        radius = tv.Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        bulge = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        bulge = tv.Value
                     End If
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
 
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        swp = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        swp = tv.Value
                     End If
 
                     inx += 1
                     tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If tv.TypeCode = LispDataType.Double Or tv.TypeCode = LispDataType.Int16 Then
-                        len = CType(NetArgs.GetValue(inx), TypedValue).Value
+                        len = tv.Value
                     End If
 
                     inx += 2
@@ -279,7 +278,6 @@ Partial Public Class elvaRio
                 inx += 9 'skip to next typedvalue'
                 tv = CType(NetArgs.GetValue(inx), TypedValue)
                 If tv.TypeCode = DxfCode.ExtendedDataRegAppName Then
-                    tv = CType(NetArgs.GetValue(inx), TypedValue)
                     If CStr(tv.Value).ToUpper = "NCPOLARIS_POST" Then
                         'get existing xdata for this entity'
                         existingxdata = GetXdataFromCLData(NetArgs, inx)

@@ -209,36 +209,27 @@ Partial Public Class elvaRio
         Try
             ' The first vertex marker sits three items past the start index.
             inx += 3 'move to vertex data
-            Dim tmpTypedVal = NetArgs.GetValue(inx)
-            Dim TypedVal As Autodesk.AutoCAD.DatabaseServices.TypedValue = tmpTypedVal
+            Dim TypedVal As TypedValue = NetArgs.GetValue(inx)
             TC = TypedVal.TypeCode
             ' Each pass handles one vertex, and the loop ends at the first item whose code is not
             ' 5016.
             While TC = LispDataType.ListBegin 'loop as long as there are vertxes
                 inx += 1
-                tmpTypedVal = NetArgs.GetValue(inx)
-                TypedVal = tmpTypedVal
+                TypedVal = NetArgs.GetValue(inx)
                 TC = TypedVal.TypeCode
                 If TC = LispDataType.Point3d Then 'vertex
-                    tmpTypedVal = NetArgs.GetValue(inx)
-                    TypedVal = tmpTypedVal
-                    Dim tmpPT = TypedVal.Value
-                    pt = CType(tmpPT, Point3d)
+                    pt = CType(TypedVal.Value, Point3d)
                     inx += 1
-                    tmpTypedVal = NetArgs.GetValue(inx)
-                    TypedVal = tmpTypedVal
+                    TypedVal = NetArgs.GetValue(inx)
                     TC = TypedVal.TypeCode
                     ' If the item after the point is not 5019, nine items are skipped to reach the
                     ' 1001 application name. Only extended data under NCPOLARIS_POST is collected.
                     If TC <> LispDataType.Nil Then
                         XData = Nothing
                         inx += 9 'skip the vertex data
-                        tmpTypedVal = NetArgs.GetValue(inx)
-                        TypedVal = tmpTypedVal
+                        TypedVal = NetArgs.GetValue(inx)
                         TC = TypedVal.TypeCode
                         If TC = DxfCode.ExtendedDataRegAppName Then  'Application Extension Data
-                            tmpTypedVal = NetArgs.GetValue(inx)
-                            TypedVal = tmpTypedVal
                             If CStr(TypedVal.Value).ToUpper = "NCPOLARIS_POST" Then
                                 XData = GetXdataFromCLData(NetArgs, inx)
                             End If
@@ -262,8 +253,7 @@ Partial Public Class elvaRio
                 tmpPtData.xdata = XData
                 CLData.Add(tmpPtData)
                 'increment to the next vertex
-                tmpTypedVal = NetArgs.GetValue(inx)
-                TypedVal = tmpTypedVal
+                TypedVal = NetArgs.GetValue(inx)
                 TC = TypedVal.TypeCode
             End While
 
@@ -301,17 +291,13 @@ Partial Public Class elvaRio
             ' After the vertices comes the tool data block, read the same way. Its xdata goes on
             ' the polyline rather than on a point.
             inx += 1
-            tmpTypedVal = NetArgs.GetValue(inx)
-            TypedVal = tmpTypedVal
+            TypedVal = NetArgs.GetValue(inx)
             TC = TypedVal.TypeCode
             If TC <> LispDataType.Nil Then
                 inx += 9 'skip the vertex data
-                tmpTypedVal = NetArgs.GetValue(inx)
-                TypedVal = tmpTypedVal
+                TypedVal = NetArgs.GetValue(inx)
                 TC = TypedVal.TypeCode
                 If TC = DxfCode.ExtendedDataRegAppName Then  'Application Extension Data
-                    tmpTypedVal = NetArgs.GetValue(inx)
-                    TypedVal = tmpTypedVal
                     If CStr(TypedVal.Value).ToUpper = "NCPOLARIS_POST" Then
                         Tool_XData = GetXdataFromCLData(NetArgs, inx)
                     End If
@@ -321,12 +307,9 @@ Partial Public Class elvaRio
                 inx += 1 'move past the 5019 code
             End If
             inx += 1
-            tmpTypedVal = NetArgs.GetValue(inx)
-            TypedVal = tmpTypedVal
+            TypedVal = NetArgs.GetValue(inx)
             TC = TypedVal.TypeCode
             If TC = LispDataType.Text Then 'layer
-                tmpTypedVal = NetArgs.GetValue(inx)
-                TypedVal = tmpTypedVal
                 NC_Layer = CStr(TypedVal.Value)
             End If
             ' Moves inx onto the next entity's data. Callers depend on this step count staying in
