@@ -240,7 +240,7 @@ Partial Public Class elvaRio
             ' CutterComp runs after GetSIMData so it sees the compensation settings just read from
             ' xdata.
             CutterComp(Nothing, Nothing)
-            Dim Cutter_Comp_Start As Boolean = True
+            Dim firstSegment As Boolean = True
             For Each ss In segments
                 If ss.GetType.Name.ToUpper = "CLLINE" Then
                     lineSeg = ss
@@ -263,7 +263,7 @@ Partial Public Class elvaRio
                     If Not (IsNothing(ncCol)) And _DisplayCLOnly = False Then
                         ' Only on the first segment, NC lines beyond one per segment are emitted
                         ' at its end point, leaving one line for each segment.
-                        If Cutter_Comp_Start = True And ncCol.Count > segments.Count Then
+                        If firstSegment = True And ncCol.Count > segments.Count Then
                             ymov = 0.0
                             ymovstp = 0.0001
                             If _Metric Then ymovstp = 0.01
@@ -291,7 +291,7 @@ Partial Public Class elvaRio
                         End If
                     End If
 
-                    Cutter_Comp_Start = False
+                    firstSegment = False
                     laststrptsame = False
                     ' A segment is skipped when no NC lines remain and its end lies within 0.0001
                     ' of both the last point and the last emitted end.
@@ -360,7 +360,7 @@ Partial Public Class elvaRio
         Dim endpt, cc As Autodesk.AutoCAD.Geometry.Point3d
         Dim sdir As String
         Dim FeedRate As Double
-        Dim endptsame, radius_less_than_105 As Boolean
+        Dim endptsame, skipArc As Boolean
         xdataCol = Nothing
         Dim movestr As New StringBuilder("")
         xdataCol = CLA.xdata
@@ -371,10 +371,10 @@ Partial Public Class elvaRio
             FeedRate = _FeedRate
         End If
         endpt = CLA.endpt
-        radius_less_than_105 = False
+        skipArc = False
         ' Arcs with a radius below 0.0009 * _Units are never written as moves.
-        If CLA.radius < 0.0009 * _Units Then radius_less_than_105 = True
-        If radius_less_than_105 = False And Not (IsNothing(nccode)) And _DisplayCLOnly = False Then
+        If CLA.radius < 0.0009 * _Units Then skipArc = True
+        If skipArc = False And Not (IsNothing(nccode)) And _DisplayCLOnly = False Then
             ' As for a first line segment, NC lines beyond one per segment go with an arc that
             ' starts at the polyline's start point.
             endptsame = CLA.strpt.DistanceTo(_LastPt) < 0.0001
@@ -421,7 +421,7 @@ Partial Public Class elvaRio
             End If
         End If
         endptsame = False
-        radius_less_than_105 = False
+        skipArc = False
         ' With no NC lines left and the arc ending at the last point, the arc is suppressed. If
         ' both ends of the polyline are arcs, this happens only when the polyline does not close
         ' within 0.001 * _Units. Otherwise it is suppressed unless the arc has length and ends at
@@ -436,13 +436,13 @@ Partial Public Class elvaRio
                     seg1 = segments.Item(1)
                     seg2 = segments.Item(segments.Count)
                     If Not (seg1.strpt.DistanceTo(seg2.endpt) < 0.001 * _Units) Then
-                        radius_less_than_105 = True
+                        skipArc = True
                     End If
                 Else
                     ' The last segment may be a line or an arc; both have an end point.
                     If CLA.strpt.DistanceTo(CLA.endpt) > 0.001 * _Units And CLA.endpt.DistanceTo(segments.Item(segments.Count).endpt) < 0.001 * _Units Then
                     Else
-                        radius_less_than_105 = True
+                        skipArc = True
                     End If
                 End If
             End If
@@ -450,8 +450,8 @@ Partial Public Class elvaRio
         cc = CLA.strpt
         ' An arc whose start and end are within 0.001 is suppressed, as is any arc with a radius
         ' below 0.0009 * _Units.
-        If cc.DistanceTo(endpt) < 0.001 Or CLA.radius < 0.0009 * _Units Then radius_less_than_105 = True
-        If radius_less_than_105 = False Then
+        If cc.DistanceTo(endpt) < 0.001 Or CLA.radius < 0.0009 * _Units Then skipArc = True
+        If skipArc = False Then
             movestr = New StringBuilder(movestr.Length)
             mw_Motion(movestr, "MW_RELARCMOVE", endpt.X, endpt.Y, endpt.Z, _Aaxis, _Baxis, _Caxis, 0.0)
             If lastMove.StartsWith(movestr.ToString) = True Or (Not (_LastStrPt = New Autodesk.AutoCAD.Geometry.Point3d) AndAlso endpt.DistanceTo(_LastEndPt) < 0.00001) Then

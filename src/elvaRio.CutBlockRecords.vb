@@ -26,7 +26,7 @@ Partial Public Class elvaRio
 		Dim ZALRELIOToolTaperAngle As Double
 		Dim ZALRELIOToolCornerRadiusType As Double
 		Dim ZALRELIOToolFluteLength As Double
-		Dim ZALRELIOToolShoudlerLength As Double
+		Dim ZALRELIOToolShoulderLength As Double
 		Dim ZALRELIOCutDepth As Single = 0.0
 
 		Dim typecode As Int16
@@ -229,11 +229,11 @@ Partial Public Class elvaRio
 										End If
 										If tmparr.Length > 2 Then
 											ZALRELIOToolFluteLength = Convert.ToDouble(tmparr(2))
-											If tmparr.Length > 3 Then ZALRELIOToolShoudlerLength = tmparr(3)
+											If tmparr.Length > 3 Then ZALRELIOToolShoulderLength = tmparr(3)
 											If tmparr.Length > 4 Then ToolCornerRadius = Convert.ToDouble(tmparr(4))
 										Else
 											ZALRELIOToolFluteLength = 0.0
-											ZALRELIOToolShoudlerLength = 0.0
+											ZALRELIOToolShoulderLength = 0.0
 											ToolCornerRadius = 0.0
 										End If
 									Else
@@ -269,9 +269,9 @@ Partial Public Class elvaRio
 													End If
 													If tmparr.Length >= 4 Then
 														If tmparr(3) = "" Then
-															ZALRELIOToolShoudlerLength = 0
+															ZALRELIOToolShoulderLength = 0
 														Else
-															ZALRELIOToolShoudlerLength = tmparr(3)
+															ZALRELIOToolShoulderLength = tmparr(3)
 														End If
 													End If
 													If tmparr.Length >= 5 Then
@@ -385,9 +385,9 @@ Partial Public Class elvaRio
 													End If
 													If tmparr.Length >= 4 Then
 														If tmparr(3) = "" Then
-															ZALRELIOToolShoudlerLength = 0
+															ZALRELIOToolShoulderLength = 0
 														Else
-															ZALRELIOToolShoudlerLength = Convert.ToDouble(tmparr(3))
+															ZALRELIOToolShoulderLength = Convert.ToDouble(tmparr(3))
 														End If
 													End If
 												Catch ex As Exception
@@ -426,9 +426,9 @@ Partial Public Class elvaRio
 													End If
 													If tmparr.Length >= 5 Then
 														If tmparr(4) = "" Then
-															ZALRELIOToolShoudlerLength = 0
+															ZALRELIOToolShoulderLength = 0
 														Else
-															ZALRELIOToolShoudlerLength = Convert.ToDouble(tmparr(4))
+															ZALRELIOToolShoulderLength = Convert.ToDouble(tmparr(4))
 														End If
 													End If
 												Catch ex As Exception
@@ -474,9 +474,9 @@ Partial Public Class elvaRio
 													End If
 													If tmparr.Length >= 6 Then
 														If tmparr(5) = "" Then
-															ZALRELIOToolShoudlerLength = 0
+															ZALRELIOToolShoulderLength = 0
 														Else
-															ZALRELIOToolShoudlerLength = Convert.ToDouble(tmparr(5))
+															ZALRELIOToolShoulderLength = Convert.ToDouble(tmparr(5))
 														End If
 													End If
 												Catch ex As Exception
@@ -635,7 +635,7 @@ Partial Public Class elvaRio
 						.ToolCornerRadius = ToolCornerRadius
 						.ToolCornerRadiusType = ZALRELIOToolCornerRadiusType
 						.ToolFluteLength = ZALRELIOToolFluteLength
-						.ToolShoulderLength = ZALRELIOToolShoudlerLength
+						.ToolShoulderLength = ZALRELIOToolShoulderLength
 						.CutDepth = ZALRELIOCutDepth
 					End With
 
@@ -649,7 +649,7 @@ Partial Public Class elvaRio
 					ZALRELIOToolTaperAngle = 0.0
 					ZALRELIOToolCornerRadiusType = 0.0
 					ZALRELIOToolFluteLength = 0.0
-					ZALRELIOToolShoudlerLength = 0
+					ZALRELIOToolShoulderLength = 0
 					ToolCornerRadius = 0
 					' Two values after the points are skipped before the next record's first value
 					' is read.

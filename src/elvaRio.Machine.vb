@@ -378,7 +378,6 @@ Partial Public Class elvaRio
                                     axis.Y = CDbl(reader.GetAttribute("y"))
                                     axis.Z = CDbl(reader.GetAttribute("z"))
                                     Head.Axis.Add(axis, axis.Id)
-                                    Dim MachHeadName As String = axis.Id
                                     InAxis = True
                                     InAxisData = False
 

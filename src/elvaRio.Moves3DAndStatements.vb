@@ -27,13 +27,13 @@ Partial Public Class elvaRio
         Dim ptsCol As Collection
         Dim firstPtXdata As Collection = Nothing
         Dim sb As New StringBuilder()
-        Dim ssouter As Boolean
+        Dim firstPoint As Boolean
         Dim step_down As Double
-        Dim zeroToPass As Boolean = False
+        Dim isHelix As Boolean = False
 
-        Dim label As String = ""
+        Dim lastNCLine As String = ""
         Dim incRamp As Double
-        Dim isOutside As Boolean
+        Dim skipPoint As Boolean
 
         Try
             'setup motion and feed rate
@@ -60,7 +60,7 @@ Partial Public Class elvaRio
                 _MotionMode = "FEED"
                 feedRate = _FeedRate
                 CLArcObj = Convert_CL3DPoly_to_CLArc(CLPoly)
-                zeroToPass = True
+                isHelix = True
             Else
                 _MotionMode = "FEED"
                 feedRate = _FeedRate
@@ -80,14 +80,14 @@ Partial Public Class elvaRio
                 End If
             End If
 
-            If zeroToPass Then 'Convert CL3dpoly for helix data to CLArc 
+            If isHelix Then 'Convert CL3dpoly for helix data to CLArc 
                 col = New Collection
 
                 col.Add(CLArcObj)
-                CL_Arc_to_MW(CLArcObj, NCCode, col, label, lastProcessedPt)
+                CL_Arc_to_MW(CLArcObj, NCCode, col, lastNCLine, lastProcessedPt)
             Else
 
-                ssouter = True
+                firstPoint = True
 
                 If Not IsNothing(_LastPt) Then
 
@@ -121,7 +121,7 @@ Partial Public Class elvaRio
                     End If
 
                     'CNC run NC code no depth option
-                    If Not IsNothing(NCCode) And Not _DisplayCLOnly AndAlso (ssouter And NCCode.Count > ptsCol.Count) Then
+                    If Not IsNothing(NCCode) And Not _DisplayCLOnly AndAlso (firstPoint And NCCode.Count > ptsCol.Count) Then
 
                         step_down = 0
                         incRamp = 0.0001
@@ -159,15 +159,15 @@ Partial Public Class elvaRio
                         ' row.
                         lastMove = sb.ToString
                         lastMoveType = _MotionMode
-                        ' A Nothing NCCode sends the later points to the branch that reuses label.
+                        ' A Nothing NCCode sends the later points to the branch that reuses lastNCLine.
                         If NCCode.Count = 0 Then NCCode = Nothing
                         
 
 
                     End If
 
-                    ssouter = False
-                    isOutside = False
+                    firstPoint = False
+                    skipPoint = False
 
                     ' _LastPt still holds the polyline start here. A point back at the start after
                     ' all NC lines are used emits nothing, unless its first xdata item reads
@@ -175,12 +175,12 @@ Partial Public Class elvaRio
                     If IsNothing(NCCode) And Not IsNothing(_LastPt) AndAlso _LastPt.DistanceTo(pt) < 0.0001 Then
                         If Not IsNothing(firstPtXdata) Then
                             If CStr(firstPtXdata.Item(1)).ToUpper <> "CLOSED" Then
-                                isOutside = True
+                                skipPoint = True
                             End If
                         End If
                     End If
 
-                    If Not isOutside Then
+                    If Not skipPoint Then
                         If NCCode IsNot Nothing AndAlso NCCode(1) <> "" AndAlso NCCode(1).contains("G83") Then
                             ' The peck depth is the text after the first "Q" up to the next
                             ' letter. For "G83 Z0.5 Q0.1 R0.2" that gives "0.1 " and parses to
@@ -335,9 +335,9 @@ Partial Public Class elvaRio
 
                                 _BlkNumber = _BlkNumber + 1
 
-                                ' label keeps the last NC line, so later points without their own
+                                ' lastNCLine keeps the last NC line, so later points without their own
                                 ' line repeat it in their tag.
-                                label = NCCode(1)
+                                lastNCLine = NCCode(1)
                                 NCCode.Remove(1)
                                 If NCCode.Count = 0 Then NCCode = Nothing
                             Else
@@ -345,7 +345,7 @@ Partial Public Class elvaRio
                                 If _BlkNumber > 9 Then _Zero = ""
 
                                 sb.Append("BLK" & _Zero & _BlkNumber)
-                                If Not _DisplayCLOnly Then sb.Append(" #" & label)
+                                If Not _DisplayCLOnly Then sb.Append(" #" & lastNCLine)
 
                                 _MWCLDataCol.Add(sb.ToString)
 

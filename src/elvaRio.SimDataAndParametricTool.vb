@@ -30,10 +30,10 @@ Partial Public Class elvaRio
             For Each n As String In xdata
                 If n.ToUpper.Contains("COMMENT") Then
                     If _Machine.ToUpper.Contains("MAESTRO") Then
-                        Dim xx As String = n.Replace("COMMENT,", "")
-                        xx = xx.Replace(")", "")
-                        If toolDictionary.ContainsKey(xx) Then
-                            toolNumber = xx
+                        Dim commentTool As String = n.Replace("COMMENT,", "")
+                        commentTool = commentTool.Replace(")", "")
+                        If toolDictionary.ContainsKey(commentTool) Then
+                            toolNumber = commentTool
                         End If
                     End If
                     Continue For

@@ -20,7 +20,7 @@ Partial Public Class elvaRio
         Dim lineCode As Integer
         Dim args As Array
         Dim result As ResultBuffer
-        Dim blknumber As Integer
+        Dim inx As Integer
         Dim NCCode As Collection = Nothing
         Dim value As Object = Nothing
 
@@ -34,13 +34,13 @@ Partial Public Class elvaRio
             ' read starting at index 0 after it. Otherwise the CL data starts at index 1.
             Select Case var.TypeCode
                 Case LispDataType.ListBegin
-                    blknumber = 0
-                    NCCode = GetNCCode(args, blknumber)
-                    value = GetCLData(args, blknumber, lineCode)
+                    inx = 0
+                    NCCode = GetNCCode(args, inx)
+                    value = GetCLData(args, inx, lineCode)
                 Case LispDataType.T_atom
-                    blknumber = 1
+                    inx = 1
                     NCCode = Nothing
-                    value = GetCLData(args, blknumber, lineCode)
+                    value = GetCLData(args, inx, lineCode)
                 Case Else
                     value = Nothing
             End Select
@@ -312,7 +312,7 @@ Partial Public Class elvaRio
         Dim directionVector As Vector3d
         Dim displacementMatrix As Matrix3d
         Dim Xaxis, Yaxis, Zaxis As Double
-        Dim shellname As String
+        Dim stockSuffix As String
 
         trans = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
         sol = trans.GetObject(sol.Id, OpenMode.ForWrite)
@@ -357,13 +357,13 @@ Partial Public Class elvaRio
         End If
 
         ' SurfCut expects the stock file to carry the _sk suffix.
-        shellname = ""
-        If FromSurfCut Then shellname = "_sk"
+        stockSuffix = ""
+        If FromSurfCut Then stockSuffix = "_sk"
 
         ' Forward slashes are turned into backslashes so the path uses Windows separators.
         _FileLoc = _FileLoc.Replace("/", "\")
         ' The second argument False writes binary rather than ASCII STL.
-        sol.StlOut(_FileLoc & _FileName & shellname & ".stl", False)
+        sol.StlOut(_FileLoc & _FileName & stockSuffix & ".stl", False)
 
         'reverse the displacement so you don't have to make a new drawing.
         sol.TransformBy(displacementMatrix.Inverse)

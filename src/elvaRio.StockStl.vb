@@ -231,12 +231,12 @@ Partial Public Class elvaRio
 				' _FileLoc is joined to the file name without a separator, so it must already end
 				' in one.
 				_FileLoc = _FileLoc.Replace("/", "\")
-				Dim STL_FileAlias As String = ""
+				Dim stockSuffix As String = ""
 				' The "_sk" suffix keeps the surface-cut stock file separate from the regular
 				' stock file of the same job.
-				If FromSurfCut Then STL_FileAlias = "_sk"
+				If FromSurfCut Then stockSuffix = "_sk"
 				' StreamWriter creates the file or overwrites an existing one.
-				Using objwriter As New System.IO.StreamWriter(_FileLoc & _FileName & STL_FileAlias & ".stl")
+				Using objwriter As New System.IO.StreamWriter(_FileLoc & _FileName & stockSuffix & ".stl")
 					For Each row In col1
 						strLine = row
 						objwriter.WriteLine(strLine)
