@@ -438,10 +438,10 @@ Partial Public Class elvaRio
         ' Digit grouping is off so no thousands separator splits a number into two fields.
         arrMill = "MW_TOOL_HLD_DEF " & FormatNumber(ToolHolderDiameter * _HolderFactor, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " 0.0 "
         arrMill &= FormatNumber(ToolHolderDiameter * _HolderFactor, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " " & FormatNumber(ToolHolderLength, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False)
-        _MWCLDataCol.Add(arrMill.ToString)
+        _MWCLDataCol.Add(arrMill)
         arrMill = "MW_TOOL_ARB_DEF " & FormatNumber(ToolArborDiameter * _ArborFactor, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " 0.0 "
         arrMill &= FormatNumber(ToolArborDiameter * _ArborFactor, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " " & FormatNumber(ToolArborLength, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False)
-        _MWCLDataCol.Add(arrMill.ToString)
+        _MWCLDataCol.Add(arrMill)
         ' Diameter and corner radius carry two more decimals than the other fields.
         arrMill = "MW_TOOL_DEF_APT " & FormatNumber(ToolDiameter, _Decs + 2, TriState.UseDefault, TriState.UseDefault, TriState.False) & " "
         arrMill &= FormatNumber(ToolFluteLength, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False) & " "
@@ -478,7 +478,7 @@ Partial Public Class elvaRio
                 End If
             End If
         End If
-        _MWCLDataCol.Add(arrMill.ToString)
+        _MWCLDataCol.Add(arrMill)
 
         _MWCLDataCol.Add("MW_TOOL_PROFILE_CHORDAL_TOL " & FormatNumber(_Tol, _Decs, TriState.UseDefault, TriState.UseDefault, TriState.False))
         ' With an adapter, the head's Z shift is the compensation for saws and other heads alike.

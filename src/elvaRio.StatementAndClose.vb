@@ -309,7 +309,6 @@ Partial Public Class elvaRio
         Dim trans As Transaction
         Dim objextent As Extents3d
         Dim ptMin, ptMax As Point3d
-        Dim directionVector As Vector3d
         Dim displacementMatrix As Matrix3d
         Dim Xaxis, Yaxis, Zaxis As Double
         Dim stockSuffix As String
@@ -337,8 +336,7 @@ Partial Public Class elvaRio
             End If
             ' The dimensions and origin are only updated when a shift is needed.
             vec3D = New Vector3d(Xaxis, Yaxis, Zaxis)
-            directionVector = vec3D
-            displacementMatrix = Matrix3d.Displacement(directionVector)
+            displacementMatrix = Matrix3d.Displacement(vec3D)
             sol.TransformBy(displacementMatrix)
             objextent = sol.MassProperties.Extents
             ptMin = objextent.MinPoint
@@ -352,8 +350,7 @@ Partial Public Class elvaRio
             'to essentially reverse the vector which gets the object
             'back to its original passed position.
             vec3D = New Vector3d(0, 0, 0)
-            directionVector = vec3D
-            displacementMatrix = Matrix3d.Displacement(directionVector)
+            displacementMatrix = Matrix3d.Displacement(vec3D)
         End If
 
         ' SurfCut expects the stock file to carry the _sk suffix.
@@ -408,12 +405,8 @@ Partial Public Class elvaRio
 
         Try
 
-            'Program variables
-            Dim SW As StreamWriter
-
             _FileLoc = _FileLoc.Replace("/", "\")
-            SW = New StreamWriter(_FileLoc & _FileName & ".cl")
-            Using SW
+            Using SW As New StreamWriter(_FileLoc & _FileName & ".cl")
 
                 For Each Line In _MWCLDataCol
                     ' One trailing newline and trailing blanks are stripped, so WriteLine does not

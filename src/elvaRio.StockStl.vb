@@ -19,7 +19,6 @@ Imports Autodesk.AutoCAD.Windows
 Partial Public Class elvaRio
 
 	Private Function CreateStock_STL() As Boolean
-		Dim strLine As String
 		Dim col1 As Collection
 		col1 = New Collection
 		' When stock is already defined nothing is written and True is still returned.
@@ -238,8 +237,7 @@ Partial Public Class elvaRio
 				' StreamWriter creates the file or overwrites an existing one.
 				Using objwriter As New System.IO.StreamWriter(_FileLoc & _FileName & stockSuffix & ".stl")
 					For Each row In col1
-						strLine = row
-						objwriter.WriteLine(strLine)
+						objwriter.WriteLine(row)
 					Next
 				End Using
 			Catch ex As System.Exception

@@ -32,7 +32,7 @@ Partial Public Class elvaRio
         If tool.ToolDefinition.Count > 0 Then
 
             For Each str In tool.ToolDefinition
-                _MWCLDataCol.Add(str.ToString)
+                _MWCLDataCol.Add(str)
             Next
 
             bToolDef = True
@@ -53,7 +53,7 @@ Partial Public Class elvaRio
                 ' If the block is not in the drawing, it is loaded from a DWG with the same name.
                 ' FindFile throws when that file cannot be located, which makes this function return
                 ' False.
-                If CType(blockTable, SymbolTable).Has(tool.ToolSimBlockName) = False Then
+                If blockTable.Has(tool.ToolSimBlockName) = False Then
 
                     bToolDef = True
 
@@ -90,7 +90,7 @@ Partial Public Class elvaRio
                 End If
 
 
-                Dim curr_blockTblRec As BlockTableRecord = CType(CType(blockTable, SymbolTable)(tool.ToolSimBlockName).GetObject(OpenMode.ForRead), BlockTableRecord)
+                Dim curr_blockTblRec As BlockTableRecord = CType(blockTable(tool.ToolSimBlockName).GetObject(OpenMode.ForRead), BlockTableRecord)
                 Dim curr_BlkTblRecs_Entities As BlockTableRecordEnumerator = curr_blockTblRec.GetEnumerator()
 
 
@@ -103,7 +103,7 @@ Partial Public Class elvaRio
 
                     ' The type name is compared, so only the lightweight Polyline class counts. Other
                     ' entities in the block, including Polyline2d and Polyline3d, are ignored.
-                    If CType(ent.GetType, Type).Name.ToUpper = "POLYLINE" Then
+                    If ent.GetType.Name.ToUpper = "POLYLINE" Then
                         acPoly = CType(ent, Polyline)
 
                         ' Every profile is made to run from lower Y to higher Y. The section selection
@@ -303,7 +303,7 @@ Partial Public Class elvaRio
                 End If
 
                 For Each str In colFull
-                    _MWCLDataCol.Add(str.ToString)
+                    _MWCLDataCol.Add(str)
                 Next
 
                 bToolDef = True
