@@ -172,8 +172,8 @@ Partial Public Class elvaRio
                     ' Text blocks carry F0.
                     movestr.Append("F0 ")
                     movestr.Append("BLK" & _Zero & _BlkNumber)
-                    ' Chr(35) is "#", so the original NC line follows the move after a "#".
-                    If (_DisplayCLOnly = False) Then movestr.Append(" " & Chr(35) & ncstr)
+                    ' The original NC line follows the move after a "#".
+                    If (_DisplayCLOnly = False) Then movestr.Append(" #" & ncstr)
                     _MWCLDataCol.Add(movestr.ToString)
                     _BlkNumber += 1
                     ymov += ymovstp
@@ -276,7 +276,7 @@ Partial Public Class elvaRio
                                     _Zero = ""
                                 End If
                                 movestr.Append("BLK" & _Zero & _BlkNumber)
-                                If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + ncCol.Item(1))
+                                If (_DisplayCLOnly = False) Then movestr.Append(" #" + ncCol.Item(1))
                                 _MWCLDataCol.Add(movestr.ToString)
                                 _BlkNumber += 1
                                 ncCol.Remove(1)
@@ -317,7 +317,7 @@ Partial Public Class elvaRio
                                 _Zero = ""
                             End If
                             movestr.Append("BLK" & _Zero & _BlkNumber)
-                            If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + ncCol.Item(1))
+                            If (_DisplayCLOnly = False) Then movestr.Append(" #" + ncCol.Item(1))
                             _MWCLDataCol.Add(movestr.ToString)
                             _BlkNumber += 1
                             lstnc = ncCol.Item(1)
@@ -330,7 +330,7 @@ Partial Public Class elvaRio
                             movestr.Append("BLK" & _Zero & _BlkNumber)
                             ' Once the NC lines run out, each further move repeats the last
                             ' consumed NC line.
-                            If (_DisplayCLOnly = False) Then movestr.Append(" " & Chr(35) & lstnc)
+                            If (_DisplayCLOnly = False) Then movestr.Append(" #" & lstnc)
                             _MWCLDataCol.Add(movestr.ToString)
                             _BlkNumber += 1
                         End If
@@ -410,7 +410,7 @@ Partial Public Class elvaRio
                         _Zero = ""
                     End If
                     movestr.Append("BLK" & _Zero & _BlkNumber)
-                    If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + nccode.Item(1))
+                    If (_DisplayCLOnly = False) Then movestr.Append(" #" + nccode.Item(1))
                     _MWCLDataCol.Add(movestr.ToString)
                     _BlkNumber += 1
                     nccode.Remove(1)
@@ -478,7 +478,7 @@ Partial Public Class elvaRio
                     _Zero = ""
                 End If
                 movestr.Append("BLK" & _Zero & _BlkNumber)
-                If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + nccode.Item(1))
+                If (_DisplayCLOnly = False) Then movestr.Append(" #" + nccode.Item(1))
                 _MWCLDataCol.Add(movestr.ToString)
                 _BlkNumber += 1
                 lastnccodestr = nccode.Item(1)
@@ -489,7 +489,7 @@ Partial Public Class elvaRio
                     _Zero = ""
                 End If
                 movestr.Append("BLK" & _Zero & _BlkNumber)
-                If (_DisplayCLOnly = False) Then movestr.Append(" " & Chr(35) & lastnccodestr)
+                If (_DisplayCLOnly = False) Then movestr.Append(" #" & lastnccodestr)
                 _MWCLDataCol.Add(movestr.ToString)
                 _BlkNumber += 1
             End If
@@ -545,7 +545,7 @@ Partial Public Class elvaRio
                         mw_Motion(movestr, "MW_RELMOVE", pt.X, pt.Y, pt.Z, _Aaxis, _Baxis, _Caxis, ymov)
                         movestr.Append("F" & FeedRate & " ")
                         movestr.Append("BLK" & _Zero & _BlkNumber)
-                        If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + ncCol.Item(1))
+                        If (_DisplayCLOnly = False) Then movestr.Append(" #" + ncCol.Item(1))
                         _MWCLDataCol.Add(movestr.ToString)
                         _BlkNumber += 1
                         ncCol.Remove(1)
@@ -573,7 +573,7 @@ Partial Public Class elvaRio
                         _Zero = ""
                     End If
                     movestr.Append("BLK" & _Zero & _BlkNumber)
-                    If (_DisplayCLOnly = False) Then movestr.Append(" " + Chr(35) + ncCol.Item(1))
+                    If (_DisplayCLOnly = False) Then movestr.Append(" #" + ncCol.Item(1))
                     _MWCLDataCol.Add(movestr.ToString)
                     _BlkNumber += 1
                     lstnc = ncCol.Item(1)
@@ -584,7 +584,7 @@ Partial Public Class elvaRio
                         _Zero = ""
                     End If
                     movestr.Append("BLK" & _Zero & _BlkNumber)
-                    If (_DisplayCLOnly = False) Then movestr.Append(" " & Chr(35) & lstnc)
+                    If (_DisplayCLOnly = False) Then movestr.Append(" #" & lstnc)
                     _MWCLDataCol.Add(movestr.ToString)
                     _BlkNumber += 1
                 End If

@@ -10,7 +10,6 @@ Partial Public Class elvaRio
     '***********************************************************************************
 
     Private Sub GetCutBlkData(pt As Point3d)
-        Dim nextBlkStrtPt As Point3d
         Dim cutBlkData As CutBlkData
         Dim nextCutBlkData As CutBlkData
         Dim toolChange As Boolean

@@ -437,7 +437,6 @@ Partial Public Class elvaRio
     Private Sub Build_MW_CLData()
 
         'Program variables
-        Dim i As Integer
         Dim type As String
         Dim clData As ZalrelioCLData
         Dim SB2 As StringBuilder = New StringBuilder
