@@ -396,9 +396,8 @@ Partial Public Class elvaRio
                 Else
 
                     sdir = ""
-                    ' 180/pi converts the sweep to degrees. Sweeps of
-                    ' 180.001° or more get a negative R, and the 0.001 margin keeps an exact half
-                    ' circle positive.
+                    ' Sweeps of 180.001° or more get a negative R, and the 0.001 margin keeps an
+                    ' exact half circle positive.
                     If Math.Abs(CLA.sweep * (180 / Math.PI)) >= 180.001 Then sdir = "-"
                     movestr.Append("R" & sdir & CLA.radius.ToString(_DecsStr) & " ")
                     ' A negative bulge means clockwise.

@@ -532,8 +532,7 @@ Partial Public Class elvaRio
     End Function
 
     ''' <summary>
-    ''' 5016, 5017 and 5005 are the AutoCAD LispDataType list-begin, list-end and text codes. The
-    ''' result holds each text item in order, and inx ends one past list-end. A missing list-end
+    ''' The result holds each text item in order, and inx ends one past list-end. A missing list-end
     ''' runs GetValue past the array and throws, with nothing here to catch it. If inx is not at a
     ''' list-begin, the collection is empty and inx is unchanged.
     ''' </summary>
